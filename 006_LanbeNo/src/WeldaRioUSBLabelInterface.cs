@@ -1,0 +1,161 @@
+#region
+
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Runtime.CompilerServices;
+using System.Security;
+using System.Security.Cryptography;
+using System.Security.Permissions;
+using System.Windows.Forms;
+using ZenleZa;
+
+#endregion
+
+namespace LanbeNo {
+    public partial class WeldaRioUSBLabelInterface : IWeldaRioDeviceInterface {
+        private readonly Dictionary<string, FileInfo> _labelFileMap;
+
+        public WeldaRioUSBLabelInterface() {
+            _labelFileMap = new Dictionary<string, FileInfo>();
+            var formDetectionForm = new USBLabelDetectionForm(this);
+            formDetectionForm.Visible = false;
+            IntPtr handle = formDetectionForm.Handle;
+        }
+
+        #region IWeldaRioDeviceInterface Members
+
+        public virtual event EventHandler<DeviceConnectionEventArgs> DeviceConnected;
+
+        protected virtual void raise_DeviceConnected(object value0, DeviceConnectionEventArgs value1) {
+            EventHandler<DeviceConnectionEventArgs> eventhandler1;
+            eventhandler1 = this.DeviceConnected;
+            if ((null != eventhandler1)) {
+                eventhandler1(value0, value1);
+            }
+        }
+
+        public virtual event EventHandler<DeviceConnectionEventArgs> DeviceDisconnected;
+
+        protected virtual void raise_DeviceDisconnected(object value0, DeviceConnectionEventArgs value1) {
+            EventHandler<DeviceConnectionEventArgs> eventhandler1;
+            eventhandler1 = this.DeviceDisconnected;
+            if ((null != eventhandler1)) {
+                eventhandler1(value0, value1);
+            }
+        }
+
+        public virtual event EventHandler<UpdateStatusEventArgs> UpdateStatus;
+
+        protected virtual void raise_UpdateStatus(object value0, UpdateStatusEventArgs value1) {
+            EventHandler<UpdateStatusEventArgs> eventhandler1;
+            eventhandler1 = this.UpdateStatus;
+            if ((null != eventhandler1)) {
+                eventhandler1(value0, value1);
+            }
+        }
+
+        public void OnDeviceConnected() {
+            raise_DeviceConnected(this, new DeviceConnectionEventArgs(DeviceType.WeldaRioShield));
+        }
+
+        public void OnDeviceDisconnected() {
+            raise_DeviceDisconnected(this, new DeviceConnectionEventArgs(DeviceType.WeldaRioShield));
+        }
+
+        public virtual uint GetDeviceStatus(List<ConnectedDeviceInfo> deviceInfoList) {
+            FileInfo psiFile = null;
+            FileInfo rxnFile = null;
+            FileInfo pdfFile = null;
+            DriveInfo[] drives = DriveInfo.GetDrives();
+            for (int i = 0; i < drives.Length; ++i) {
+                DriveInfo drive = drives[i];
+                if (IsWeldaRioLabel(drive)) {
+                    if (GetDataFiles(drive.RootDirectory.FullName, ref pdfFile, ref psiFile, ref rxnFile)) {
+                        ConnectedDeviceInfo info = new ConnectedDeviceInfo();
+
+                        VersionNumber firmwareVersion = ReadFirmwareVersion(rxnFile);
+
+                        info.DeviceType = DeviceType.WeldaRioShield;
+                        info.DeviceVersion = firmwareVersion;
+                        info.LabelInformation = new[] {
+                            new LabelInformation(Path.GetFileNameWithoutExtension(psiFile.Name), null, (int)(psiFile.Length/64L))
+                        };
+                        deviceInfoList.Add(info);
+
+                        _labelFileMap[info.LabelInformation[0].SerialNumber] = psiFile;
+                    }
+                }
+            }
+            return 0;
+        }
+
+        #endregion
+
+        #region Internal Methods
+
+        public static bool IsWeldaRioLabel(DriveInfo drive) {
+            return (drive.IsReady && (drive.VolumeLabel == "WELDARIO" || drive.VolumeLabel == "USB_LABEL") &&
+                    drive.DriveType == DriveType.Removable);
+        }
+
+        public static bool GetDataFiles(string drive, ref FileInfo pdfFile, ref FileInfo psiFile, ref FileInfo rxnFile) {
+            DirectoryInfo di = new DirectoryInfo(drive);
+            FileInfo[] files = di.GetFiles("*.pdf");
+            if (files.Length != 1) {
+                return false;
+            }
+            pdfFile = files[0];
+            files = di.GetFiles("*.psi");
+            if (files.Length != 1) {
+                return false;
+            }
+            psiFile = files[0];
+            files = di.GetFiles("*.rxn");
+            if (files.Length != 1) {
+                return false;
+            }
+            rxnFile = files[0];
+            return true;
+        }
+
+        #endregion
+
+        #region Private Methods
+
+        //This methods perform decryption of the supplied block of data.  It also
+        //performs decryption on the relevant fields of the data-block header as
+        //specified in the Label Specifications
+
+        private unsafe void DecryptBlock(byte[] data, int* blockAddress, int* labelChecksum) {
+            int i = 0;
+            //SPECIAL CASE #1 From the Label Specification:
+            //XORSeed = The first data-byte after the BlockAddress in the first block
+            //          of the Data-Region of the Label
+            if (_isFirstBlockRead) {
+                _currentXORSeed = data[0];
+                i = 1;
+            }
+
+            //Get rest of data block
+
+            for (; i < data.Length; i++) {
+                data[i] ^= _currentXORSeed;
+                _currentXORSeed = data[i];
+            }
+
+            //Get Block Address
+            *blockAddress ^= _currentXORSeed;
+            _currentXORSeed = (byte)*blockAddress;
+            //Get Checksum
+            *labelChecksum ^= _currentXORSeed;
+            _currentXORSeed = (byte)*labelChecksum;
+        }
+
+        private byte _currentXORSeed;
+        private bool _isFirstBlockRead;
+
+        #endregion
+    }
+}
