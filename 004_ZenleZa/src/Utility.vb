@@ -135,7 +135,7 @@ Public Module Utility
     ''' <summary>
     ''' fatal selects Critical instead of Error severity.
     ''' </summary>
-    Public Sub TraceException(userMsg As String, ex As Exception, fatal As Boolean)
+    Public Sub TraceException(userMsg As String, ex As Exception, Optional fatal As Boolean = False)
         userMsg &= vbCrLf & _
                 "Exception: " & ex.GetType.ToString & " " & ex.Message & "  Stacktrace follows:" & vbCrLf & ex.StackTrace & vbCrLf & _
                 "Software version " & ApplicationVersion & "  Log time: "
