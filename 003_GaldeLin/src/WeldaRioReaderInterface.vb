@@ -46,7 +46,7 @@ Public Class WeldaRioReaderInterface
         ' instantiate the control at runtime. We must do this because
         ' this is a library, not an application, so we can't use the
         ' designer to build the form for us.
-        Dim resources As ComponentModel.ComponentResourceManager = New ComponentModel.ComponentResourceManager(GetType(HIDAgentHiddenForm))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(HIDAgentHiddenForm))
         Try
             Me._hidAgent = New AxHIDagentXControl1.AxHIDagentX()
             ' The control state comes from HIDAgentHiddenForm's resources, so that resource key
@@ -84,7 +84,7 @@ Public Class WeldaRioReaderInterface
 
             If _connectedReaders.First().UnboundVarCount = 0 Then
                 Dim deviceInfo As New ConnectedDeviceInfo()
-                deviceInfo.DeviceType = DeviceType.none
+                deviceInfo.DeviceType = DeviceType.Reader
                 _connectedReaders.First().GetDeviceVersion(deviceInfo.DeviceVersion.MajorVersion, deviceInfo.DeviceVersion.MinorVersion, deviceInfo.DeviceVersion.BuildNumber, deviceInfo.DeviceVersion.BetaBuild)
 
                 Dim mLabelList As New List(Of LabelStatus)
@@ -288,7 +288,7 @@ Public Class WeldaRioReaderInterface
             Next
             ' Raised whether or not any reader owned the closed handle. An exception above skips
             ' it silently.
-            RaiseEvent DeviceDisconnected(Me, New DeviceConnectionEventArgs(DeviceType.none))
+            RaiseEvent DeviceDisconnected(Me, New DeviceConnectionEventArgs(DeviceType.Reader))
         Catch ex As Exception
 
         End Try
@@ -341,7 +341,7 @@ Public Class WeldaRioReaderInterface
             ' seem to see this when WeldaRio 2 boots up.
             If reader.UnboundVarCount() = 0 Then
                 ' Raised only once all of a reader's variables are bound.
-                RaiseEvent DeviceConnected(Me, New DeviceConnectionEventArgs(DeviceType.none))
+                RaiseEvent DeviceConnected(Me, New DeviceConnectionEventArgs(DeviceType.Reader))
             End If
 
 
