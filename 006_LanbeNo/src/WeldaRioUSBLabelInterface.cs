@@ -57,11 +57,11 @@ namespace LanbeNo {
         }
 
         public void OnDeviceConnected() {
-            raise_DeviceConnected(this, new DeviceConnectionEventArgs(DeviceType.WeldaRioShield));
+            raise_DeviceConnected(this, new DeviceConnectionEventArgs(DeviceType.Label));
         }
 
         public void OnDeviceDisconnected() {
-            raise_DeviceDisconnected(this, new DeviceConnectionEventArgs(DeviceType.WeldaRioShield));
+            raise_DeviceDisconnected(this, new DeviceConnectionEventArgs(DeviceType.Label));
         }
 
         public virtual uint GetDeviceStatus(List<ConnectedDeviceInfo> deviceInfoList) {
@@ -77,7 +77,7 @@ namespace LanbeNo {
 
                         VersionNumber firmwareVersion = ReadFirmwareVersion(rxnFile);
 
-                        info.DeviceType = DeviceType.WeldaRioShield;
+                        info.DeviceType = DeviceType.Label;
                         info.DeviceVersion = firmwareVersion;
                         info.LabelInformation = new[] {
                             new LabelInformation(Path.GetFileNameWithoutExtension(psiFile.Name), null, (int)(psiFile.Length/64L))
