@@ -1,7 +1,6 @@
 using System;
 using System.Windows;
 using MiviTix.ViewModel;
-using MiviTix.Helpers;
 
 namespace MiviTix
 {

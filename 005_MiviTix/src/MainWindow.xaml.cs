@@ -6,8 +6,6 @@ using System.Collections.ObjectModel;
 using MiviTix.ViewModel;
 using Microsoft.Win32;
 using ZenleZa;
-using LabelsDAL;
-using WeldaRioIL;
 using System.Windows.Threading;
 
 namespace MiviTix

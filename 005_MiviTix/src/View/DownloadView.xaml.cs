@@ -4,7 +4,6 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using ZenleZa;
 using ZenleZa.Communication;
-using ZenleZa.CommonReport;
 using System.Windows.Forms;
 
 namespace MiviTix.View

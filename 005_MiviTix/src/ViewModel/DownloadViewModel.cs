@@ -329,7 +329,7 @@ namespace MiviTix.ViewModel
                         foreach (var devInfo in deviceInformation)
                         {
                             totalLabelsRead += devInfo.LabelInformation.Length;
-                            string deviceInformationString = (devInfo.DeviceType == DeviceType.WeldaRioReader) ? "WeldaRio Reader" : "WeldaRio XpressPDF Label";
+                            string deviceInformationString = (devInfo.DeviceType == DeviceType.Reader) ? "WeldaRio Reader" : "WeldaRio XpressPDF Label";
                             deviceInformationString = string.Format(Resources.ConnectedDeviceInfoFormat, deviceInformationString, devInfo.DeviceVersion.MajorVersion, 
                                 devInfo.DeviceVersion.MinorVersion, devInfo.DeviceVersion.BuildNumber);
 
@@ -561,7 +561,7 @@ namespace MiviTix.ViewModel
 
                 CurrentLabel += 1;
                 _currentLabelDownload = labelInfoVM.LabelInformation;
-                retCode = _deviceInterface.GetLabel(labelInfoVM.LabelInformation, ref label);
+                retCode = _deviceInterface.GetLabel(labelInfoVM.LabelInformation, out label);
                 switch (retCode)
                 {
                     case (uint)ControlCodes.OK:
@@ -772,7 +772,7 @@ namespace MiviTix.ViewModel
         {
             switch (eventArgs.StatusCode)
             {
-                case ZenleZa.StatusCode.DownloadingLabels:
+                case ZenleZa.StatusCode.DownloadingLabelBlock:
                     Status = string.Format(Resources.DownloadingLabelBlock, _currentLabelDownload.SerialNumber, eventArgs.AdditionalStatus, _currentLabelDownload.NumDataBlocks);
                     break;
                 default:
@@ -790,13 +790,13 @@ namespace MiviTix.ViewModel
         {
             switch (eventArgs.StatusCode)
             {
-                case MSExcelExport.StatusCode.OpeningExcelFile:
+                case MSExcelExport.StatusCode.OpeningFile:
                     Status = string.Format(Resources.OpeningExcelFile, _currentLabelDownload.SerialNumber);
                     break;
-                case MSExcelExport.StatusCode.GraphingLabelData:
+                case MSExcelExport.StatusCode.GraphingData:
                     Status = string.Format(Resources.GraphingTheData, _currentLabelDownload.SerialNumber);
                     break;
-                case MSExcelExport.StatusCode.SavingExcelFile:
+                case MSExcelExport.StatusCode.SavingFile:
                     Status = string.Format(Resources.SavingTheFile, _currentLabelDownload.SerialNumber);
                     break;
                 default:

@@ -121,13 +121,13 @@ namespace MiviTix.ViewModel
             }
 
             uint returnCode = (uint)eventArgs.Result;
-            if (returnCode == (uint)WeldaRioDeviceRetVal.TOO_MANY_READERS_DETECTED_ERROR)
+            if (returnCode == (uint)CalnoTor.ControlCodes.TooManyReadersDetected)
             {
                 System.Windows.MessageBox.Show(MiviTix.Properties.Resources.TooManyReadersDetectedError);
                 _downloadViewModel.Status = MiviTix.Properties.Resources.TooManyReadersDetectedError;
                 return;                
             }
-            else if (returnCode == (uint)WeldaRioDeviceRetVal.NO_WELDARIO_DEVICE_DETECTED_ERROR)
+            else if (returnCode == (uint)CalnoTor.ControlCodes.NoReadersDetected)
             {
                 System.Windows.MessageBox.Show(MiviTix.Properties.Resources.NoWeldaRioDevicesDetectedError);
                 _downloadViewModel.Status = MiviTix.Properties.Resources.NoWeldaRioDevicesDetectedError;

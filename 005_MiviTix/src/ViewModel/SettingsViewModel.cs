@@ -135,6 +135,11 @@ namespace MiviTix.ViewModel
                                                             );
 
             _clearCustomFieldCommand = new RelayCommand((arg) => ClearCustomField(arg));
+
+            CustomField1 = new CustomFieldViewModel(1);
+            CustomField2 = new CustomFieldViewModel(2);
+            CustomField3 = new CustomFieldViewModel(3);
+            CustomField4 = new CustomFieldViewModel(4);
             
         }
 
