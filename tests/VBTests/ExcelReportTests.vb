@@ -7,17 +7,11 @@ Imports MSExcelExport
 ''' </summary>
 Public Class ExcelReportTests
     ''' <summary>
-    ''' Over 8 consecutive and under 2 cumulative, 10 minutes each; a mark at 08:35, then a stop.
+    ''' The alerted label of the model tests, with PQI, stopped after its last reading.
     ''' </summary>
     Private Shared Function AlertedLabel() As Label
-        Dim image As New LabelImage With {.PQICoefficients = {0, 0, 6}}
-        image.SetAlert(True, 8D, True, True, 10)
-        image.SetAlert(False, 2D, False, False, 10)
-        For Each t In {5D, 5D, 9D, 9D, 5D, 1D, 5D, 1D}
-            image.AddPoint(t)
-        Next
-        image.AddMark()
-        image.AddPoint(5D)
+        Dim image = LabelModelTests.AlertedImage()
+        image.PQICoefficients = {0, 0, 6}
         image.AddStop()
         Dim label As Label = Nothing
         image.Parse(label)

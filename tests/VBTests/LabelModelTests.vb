@@ -97,9 +97,9 @@ Public Class LabelModelTests
 
     ''' <summary>
     ''' Over 8 consecutive for 10 minutes, under 2 cumulative for 10 minutes; reading 0 is the
-    ''' cool-down.
+    ''' cool-down, and the mark is on reading 7.
     ''' </summary>
-    Private Shared Function AlertedLabel() As Label
+    Friend Shared Function AlertedImage() As LabelImage
         Dim image As New LabelImage()
         image.SetAlert(True, 8D, True, True, 10)
         image.SetAlert(False, 2D, False, False, 10)
@@ -108,6 +108,11 @@ Public Class LabelModelTests
         Next
         image.AddMark()
         image.AddPoint(5D)
+        Return image
+    End Function
+
+    Private Shared Function AlertedLabel() As Label
+        Dim image = AlertedImage()
         Dim label As Label = Nothing
         image.Parse(label)
         label.ReceivingInfo.SetReceivingDateTime(image.Activated.AddDays(1))
