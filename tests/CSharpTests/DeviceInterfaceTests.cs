@@ -51,8 +51,15 @@ namespace CSharpTests {
         public void GetLabelGivesTheLabelItsFileHolds() {
             LabelInformation[] labels = UseLabels(new LabelImage().Build(), AlertedImage().Build());
 
+            List<int> blocks = new List<int>();
+            EventHandler<UpdateStatusEventArgs> onStatus = (sender, e) => blocks.Add(e.AdditionalStatus);
+            WeldaRioDeviceInterface.Instance.UpdateStatus += onStatus;
             Label label;
-            Assert.Equal((uint)ControlCodes.OK, WeldaRioDeviceInterface.Instance.GetLabel(labels[1], out label));
+            uint status = WeldaRioDeviceInterface.Instance.GetLabel(labels[1], out label);
+            WeldaRioDeviceInterface.Instance.UpdateStatus -= onStatus;
+
+            Assert.Equal((uint)ControlCodes.OK, status);
+            Assert.Equal(new[] { 1, 2, 3 }, blocks);
 
             Assert.Equal("DV0042", label.SerialNumber);
             Assert.Equal(new[] { 5m, 6m, 9m, 9.5m, 7m, 4m }, label.DataPoints.Select(p => p.Temperature));
