@@ -7,7 +7,7 @@ Public Class Worksheet
     Private ReadOnly _book As Workbook
     Private ReadOnly _cells As New SortedDictionary(Of Long, Object)
     Private ReadOnly _styles As New Dictionary(Of Long, String)
-    Private ReadOnly _formats As New Dictionary(Of String, Range)
+    Private ReadOnly _ranges As New Dictionary(Of String, Range)
     Private ReadOnly _hiddenColumns As New SortedSet(Of Integer)
     Private ReadOnly _charts As New List(Of ChartObject)
     Public Property Name As String
@@ -32,8 +32,8 @@ Public Class Worksheet
     Public Property Range(ByVal address As String) As Object
         Get
             Dim key As String = address.Replace("$", "").ToUpperInvariant()
-            If Not _formats.ContainsKey(key) Then _formats(key) = New Range(Me, key)
-            Return _formats(key)
+            If Not _ranges.ContainsKey(key) Then _ranges(key) = New Range(Me, key)
+            Return _ranges(key)
         End Get
         Set(ByVal value As Object)
             Range(address).Value = value

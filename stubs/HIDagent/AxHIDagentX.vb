@@ -148,8 +148,8 @@ Public Class AxHIDagentX
         _currentRpt = rptNum
     End Sub
 
-    Private Function Value(ByVal usagePage As Integer, ByVal usage As Integer, ByVal rptType As Short) As HidVar
-        Return _vars(_vars.FindIndex(Function(v) v.RptType = rptType AndAlso v.UsagePage = usagePage AndAlso v.Usage = usage))
+    Private Function Variable(ByVal rptType As Short, ByVal usagePage As Integer, ByVal usage As Integer) As HidVar
+        Return _vars(FindVar(rptType, usagePage, usage))
     End Function
 
     Private Function Labels() As String()
@@ -164,7 +164,7 @@ Public Class AxHIDagentX
     ''' </summary>
     Public Function PackAndSendRpt() As Boolean
         If Not _isOpen Then Return False
-        If _currentRpt = 3 AndAlso Value(&HFF00, &H10, 1).Values(0) <> 0 Then
+        If _currentRpt = 3 AndAlso Variable(1, &HFF00, &H10).Values(0) <> 0 Then
             For Each file In Labels()
                 IO.File.Delete(file)
             Next
@@ -180,15 +180,15 @@ Public Class AxHIDagentX
         If Not _isOpen Then Return False
         Dim files = Labels()
         If _currentRpt = 0 Then
-            Dim index As Integer = Value(&HFF00, &H11, 1).Values(0)
+            Dim index As Integer = Variable(1, &HFF00, &H11).Values(0)
             Dim inUse As Boolean = index < files.Length
             Dim memory() As Byte = If(inUse, IO.File.ReadAllBytes(files(index)), New Byte() {})
-            Value(&HFF01, &H2, 0).Values(0) = index
-            Value(&HFF01, &H7, 0).Values(0) = If(inUse, 1, 0)
-            Value(&HFF01, &H4, 0).Values(0) = memory.Length
-            Value(&HFF01, &H5, 0).Values(0) = memory.Length \ 64
-            Value(&HFF01, &H6, 0).Values(0) = 1
-            Dim serial() As Integer = Value(&HFF01, &H3, 0).Values
+            Variable(0, &HFF01, &H2).Values(0) = index
+            Variable(0, &HFF01, &H7).Values(0) = If(inUse, 1, 0)
+            Variable(0, &HFF01, &H4).Values(0) = memory.Length
+            Variable(0, &HFF01, &H5).Values(0) = memory.Length \ 64
+            Variable(0, &HFF01, &H6).Values(0) = 1
+            Dim serial() As Integer = Variable(0, &HFF01, &H3).Values
             Array.Clear(serial, 0, serial.Length)
             ' The serial number is at bytes 43 to 48 of the label's first block.
             For i As Integer = 0 To 5
@@ -196,22 +196,22 @@ Public Class AxHIDagentX
             Next
             Return True
         ElseIf _currentRpt = 1 Then
-            Dim index As Integer = Value(&HFF00, &H7, 1).Values(0)
-            Dim block As Integer = Value(&HFF00, &H8, 1).Values(0)
+            Dim index As Integer = Variable(1, &HFF00, &H7).Values(0)
+            Dim block As Integer = Variable(1, &HFF00, &H8).Values(0)
             If index >= files.Length Then Return False
             Dim memory() As Byte = IO.File.ReadAllBytes(files(index))
             If (block + 1) * 64 > memory.Length Then Return False
-            Dim data() As Integer = Value(&HFF00, &H6, 0).Values
+            Dim data() As Integer = Variable(0, &HFF00, &H6).Values
             Dim sum As Integer = memory(block * 64 + 62)
             For i As Integer = 0 To 61
                 data(i) = memory(block * 64 + i)
                 sum += data(i)
             Next
-            Value(&HFF00, &H2, 0).Values(0) = index
-            Value(&HFF00, &H3, 0).Values(0) = memory(block * 64 + 62)
-            Value(&HFF00, &H4, 0).Values(0) = memory(block * 64 + 63)
+            Variable(0, &HFF00, &H2).Values(0) = index
+            Variable(0, &HFF00, &H3).Values(0) = memory(block * 64 + 62)
+            Variable(0, &HFF00, &H4).Values(0) = memory(block * 64 + 63)
             ' The reader's own checksum makes block id, data and checksum add up to a multiple of 256.
-            Value(&HFF00, &H5, 0).Values(0) = (256 - (sum And 255)) And 255
+            Variable(0, &HFF00, &H5).Values(0) = (256 - (sum And 255)) And 255
             Return True
         End If
         Return False
