@@ -7,7 +7,6 @@ Friend Class TOneHidVar
     Private FUsagePage As Integer
     Private FUsage As Integer
     Private FIdentity As Short
-    Private FName As String
     Private FAgent As AxHIDagentXControl1.AxHIDagentX
     Private FVarIndex As Integer = -1
     Private FRptIndex As Integer = -1
@@ -19,7 +18,6 @@ Friend Class TOneHidVar
         FUsagePage = usagePage
         FUsage = usage
         FIdentity = identity
-        FName = name
     End Sub
 
     Public Function Bind(ByVal agent As AxHIDagentXControl1.AxHIDagentX) As Boolean
