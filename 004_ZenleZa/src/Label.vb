@@ -323,7 +323,7 @@ Partial Public Class Label
                 labeltemplog.Add(New XElement(XName.Get(POINTELEMENT),
                        New XAttribute(XName.Get(TIMEATTRIBUTE), point.Time),
                        New XAttribute(XName.Get(TEMPATTRIBUTE), point.Temp),
-                       New XAttribute(XName.Get(PQIPERCENTATTRIBUTE), point.PQIPercent)))
+                       New XAttribute(XName.Get(PQIPERCENTATTRIBUTE), IIf(point.PQIPercent IsNot Nothing, point.PQIPercent, ""))))
             Next
         End If
 

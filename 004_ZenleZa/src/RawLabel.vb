@@ -286,7 +286,7 @@ Public Class RawLabel
             ' must be 51 or less.
             label.Header.WaitBeforeAlert = CByte(_rawHeader(25) * 5)
             _maxTimeBetweenWrites = _rawHeader(36)
-            _nextAddressLocation = BitConverter.ToInt16(_rawHeader, 37)
+            _nextAddressLocation = BitConverter.ToUInt16(_rawHeader, 37)
             _sizeOfEEPROM = BitConverter.ToUInt16(_rawHeader, 39)
 
             ' More bytes were read than the label reports as its memory size.
@@ -698,7 +698,7 @@ Public Class RawLabel
     End Function
 
     Private Function GetRawData() As Byte()
-        Dim retVal(_rawData.Count * RAWBLOCKSIZE) As Byte
+        Dim retVal(_rawData.Count * RAWBLOCKSIZE - 1) As Byte
         Dim bufferIndex As Integer = 0
 
         For c As Integer = 0 To _rawData.Count - 1
@@ -735,8 +735,9 @@ Public Class RawLabel
                 Return 1
             End If
         Else
-            If nextAddress < _header.SizeOfEEPROM Then
-                ' Below the end of memory, the entry at the pointer itself is counted as well.
+            If nextAddress < _header.SizeOfEEPROM AndAlso Not _header.IsNextAddressCorrupt() Then
+                ' Below the end of memory, the entry at the pointer itself is counted as well; the
+                ' fallback for a corrupt pointer already ends after the last block read.
                 nextAddress += 2
             End If
 

@@ -116,8 +116,8 @@ Public Class Statistics
             Else
                 ' Sample deviation is n/(n-1) times (mean of squares minus square of mean). For 2
                 ' and 4 this is 2 × (10 - 9) = 2, giving about 1.414. A count of 1 would divide by
-                ' zero.
-                StandardDeviation = Math.Sqrt(Convert.ToDouble(count / (count - 1)) * (Convert.ToDouble(Decimal.Divide(variance, count)) - Math.Pow(Convert.ToDouble(Decimal.Divide(mean, count)), 2)))
+                ' zero. A difference that rounds below zero, as for equal readings, counts as zero.
+                StandardDeviation = Math.Sqrt(Convert.ToDouble(count / (count - 1)) * Math.Max(0, Convert.ToDouble(Decimal.Divide(variance, count)) - Math.Pow(Convert.ToDouble(Decimal.Divide(mean, count)), 2)))
             End If
         End If
 

@@ -90,9 +90,8 @@ Public Module Utility
     End Function
 
     Public Function FormatTemperatureString(ByVal temp As Decimal, ByVal isCelsius As Boolean, Optional ByVal asInteger As Boolean = False) As String
-        ' Chr maps codes above 127 through the system ANSI code page, so the symbol shown depends
-        ' on that setting.
-        Dim symbol As Char = Chr(&HB0)
+        ' U+00B0, the degree sign, whatever the system ANSI code page.
+        Dim symbol As Char = ChrW(&HB0)
         Dim format As String
 
         ' N formats use the current culture's separators: 1234.27 gives "1,234.3" under en-US.

@@ -13,6 +13,10 @@ Public Class LabelImage
     Public Property MaxTimeBetweenWrites As Byte = 15
     Public Property MemorySize As Integer = 8192
     Public Property PQICoefficients As Single() = {0, 0, 0}
+    ''' <summary>
+    ''' The write pointer to store; Nothing stores the one the entries give.
+    ''' </summary>
+    Public Property NextAddress As Integer?
     Private ReadOnly _entries As New List(Of Byte())
     Private _isStopped As Boolean
     Private ReadOnly _alerts As New Dictionary(Of Boolean, Object())
@@ -63,8 +67,8 @@ Public Class LabelImage
         Next
         logical(38) = MaxTimeBetweenWrites
         Dim last As Integer = _entries.Count - 1
-        Dim nextAddress As Integer = If(last < 0, HeaderSize, HeaderSize + 64 * (last \ 31) + 2 * (last Mod 31))
-        BitConverter.GetBytes(CShort(nextAddress)).CopyTo(logical, 39)
+        Dim nextAddress As Integer = If(Me.NextAddress, If(last < 0, HeaderSize, HeaderSize + 64 * (last \ 31) + 2 * (last Mod 31)))
+        BitConverter.GetBytes(CUShort(nextAddress)).CopyTo(logical, 39)
         BitConverter.GetBytes(CUShort(MemorySize)).CopyTo(logical, 41)
         Text.Encoding.ASCII.GetBytes(Serial).CopyTo(logical, 43)
         BitConverter.GetBytes(HeaderSize).CopyTo(logical, 50)

@@ -73,6 +73,21 @@ Public Class LabelModelTests
     End Sub
 
     <Fact>
+    Public Sub CorruptPointerEndsAtTheBlocksRead()
+        ' One full data block of a larger memory, its pointer past the blocks read.
+        Dim image As New LabelImage With {.NextAddress = &H7000}
+        For i As Integer = 1 To 31
+            image.AddPoint(i)
+        Next
+        Dim label As Label = Nothing
+
+        image.Parse(label)
+
+        Assert.Equal(31, label.DataPoints.Count)
+        Assert.Equal(31D, label.DataPoints.Last().Temperature)
+    End Sub
+
+    <Fact>
     Public Sub WarningsKeepTheLabel()
         Dim label As Label = Nothing
         Dim image As New LabelImage With {.Serial = "ab12#4", .MaxTimeBetweenWrites = 2}
@@ -138,6 +153,14 @@ Public Class LabelModelTests
         Assert.Equal({10, 10}, {stats.TimeOutsideUpperAlert.Value, stats.TimeOutsideLowerAlert.Value})
         Assert.Equal({10D, 10D}, {stats.AlertTopDegreeMinutes.Value, stats.AlertBottomDegreeMinutes.Value})
         Assert.Equal(20, stats.TimeWithinSpec)
+
+        ' Identical readings deviate by nothing, though their squares round in floating point.
+        Dim image As New LabelImage()
+        image.AddPoint(0.1D, 4)
+        Dim label As Label = Nothing
+        image.Parse(label)
+        label.Statistics.GenerateStatisticsAndExcursions(label)
+        Assert.Equal(0D, label.Statistics.StandardDeviation)
     End Sub
 
     <Fact>
@@ -153,5 +176,10 @@ Public Class LabelModelTests
         Dim stats = xml.Element("Statistics")
         Assert.Equal({"1", "9", "PT20M"}, {stats.@MinimumTemperature, stats.@MaximumTemperature, stats.@TimeWithinSpec})
         Assert.Equal(9, xml.Element("TemperatureLog").Elements("Point").Count())
+
+        ' A point that carries no PQI value exports an empty one.
+        label.SoftDataPoints(0) = New Label.SoftDataPoint With {.Time = label.SoftDataPoints(0).Time, .Temp = 5D}
+        xml = XDocument.Parse(label.ToXml()).Root
+        Assert.Equal("", xml.Element("TemperatureLog").Element("Point").@PQIPct)
     End Sub
 End Class
