@@ -126,7 +126,7 @@ Public Class ExcelExporter
                 My.Application.Log.WriteEntry("ExcelExport: New Non-English Culture originalCulture=" & Thread.CurrentThread.CurrentCulture.Name)
             End If
         Catch
-            My.Application.Log.WriteEntry("Error occurred while starting Excel.  Excel Culture = " & m_ExcelCulture.Name & " Application culture = " & m_AppCulture.Name)
+            My.Application.Log.WriteEntry("Error occurred while starting Excel.  Excel Culture = " & m_ExcelCulture?.Name & " Application culture = " & m_AppCulture.Name)
             Throw
         Finally
             Thread.CurrentThread.CurrentCulture = m_AppCulture
@@ -213,7 +213,7 @@ Public Class ExcelExporter
 
             shtRawData.Range(String.Format("F1")) = String.Format(My.Resources.SoftwareVersion, Utility.ApplicationVersion)
             shtRawData.Range(String.Format("F2")) = deviceNameAndVersion
-            System.Array.ConstrainedCopy(rawBuffer, startIndex, sourceDataBytes, 0, endIndex - startIndex)
+            System.Array.ConstrainedCopy(rawBuffer, startIndex, sourceDataBytes, 0, endIndex - startIndex + 1)
 
             ' Str puts a leading space before a non-negative number, and Remove(0, 1) drops it.
             ' For example, 512 bytes give "A1:A512".
@@ -1156,14 +1156,14 @@ Public Class ExcelExporter
                        q = 2 And label.Header.BottomAlert.IsOverAlertType IsNot Nothing Or _
                        q = 3 And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
 
-                        dynamicRangeReference = "=OFFSET('" & shtParsedData.Name & "'!$A$1:$A$" & line & ", 1, " & i & ", " _
+                        dynamicRangeReference = "=OFFSET('" & shtParsedData.Name & "'!$A$1:$A$" & line & ", 1, " & q & ", " _
                             & dataRows & ", 1)"
                         ' The name covers M2 - L2 + 1 rows, starting L2 rows below row 1. The
                         ' drop-downs store the 1-based position in a list that starts at row 2, so
                         ' position p is sheet row p + 1. For example, L2 = 3 and M2 = 10 select
-                        ' rows 4 to 11, eight points. The column offset i counts only the columns
-                        ' added so far, starting with 0 for time.
-                        dynamicRangeRefers = "=OFFSET('" & shtParsedData.Name & "'!$A$1:$A$" & line & ", '" & shtChart.Name & "'!$L$2, " & i _
+                        ' rows 4 to 11, eight points. The column offset q is the parsed data
+                        ' column, 0 for time; the name's number i counts only the names added so far.
+                        dynamicRangeRefers = "=OFFSET('" & shtParsedData.Name & "'!$A$1:$A$" & line & ", '" & shtChart.Name & "'!$L$2, " & q _
                             & ", '" & shtChart.Name & "'!$M$2 - '" & shtChart.Name & "'!$L$2 + 1" & ", 1)"
                         namesRefer = "DynamicRange" & i.ToString
                         ' The names are defined on the chart sheet, so series references must

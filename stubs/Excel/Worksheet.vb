@@ -131,6 +131,9 @@ Public Class Worksheet
             Dim text As String = If(TypeOf value Is DateTime, CDate(value).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToString(value, CultureInfo.InvariantCulture))
             writer.WriteLine("  " & ColumnName(CInt(entry.Key And &HFFFF)) & (entry.Key >> 16) & " = " & text.Replace(vbLf, "\n"))
         Next
+        For Each entry In Names
+            writer.WriteLine("  name " & entry.Key & " " & entry.Value)
+        Next
         For Each chart In _charts
             chart.Chart.Write(writer)
         Next

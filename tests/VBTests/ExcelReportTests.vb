@@ -33,7 +33,8 @@ Public Class ExcelReportTests
     <Fact>
     Public Sub ReportHoldsSummaryParsedDataAndChart()
         Dim statuses As New List(Of MSExcelExport.StatusCode)
-        Dim text = Report(AlertedLabel(), True, False, statuses)
+        Dim label = AlertedLabel()
+        Dim text = Report(label, True, False, statuses)
 
         Assert.Equal({"OpeningFile", "GraphingData", "SavingFile"}, statuses.Select(Function(s) s.ToString()))
         ' Summary: serial, dates, alerts, statistics, alert details and the mark.
@@ -55,6 +56,8 @@ Public Class ExcelReportTests
         Assert.Equal({"AB1234", "Lower Limit (Cumulative)", "Upper Limit (Consecutive)", "PQI Remaining", "Marked Events", "Stopped"},
                      series.Select(Function(s) s.Split(""""c)(1)))
         Assert.Equal({2, 3, 4, 7, 10, 11}, series.Select(Function(s) CInt(s.Substring(s.LastIndexOf("C"c) + 1))))
+        ' Raw data: one row a byte, the last one too.
+        Assert.Contains(vbLf & "  A" & label.RawData.Length & " = " & label.RawData.Last() & vbLf, text)
     End Sub
 
     <Fact>
@@ -81,5 +84,16 @@ Public Class ExcelReportTests
         Next
         ' The zoom tool points the remaining series at its dynamic ranges.
         Assert.Contains("Values ='AB1234'!DynamicRange3", text)
+
+        ' With the bottom alert off, the top limit's range is still column D.
+        Dim image As New LabelImage()
+        image.SetAlert(True, 8D, True, True, 10)
+        For Each t In {5D, 9D, 9D, 5D}
+            image.AddPoint(t)
+        Next
+        Dim label As Label = Nothing
+        image.Parse(label)
+        text = Report(label, True, True)
+        Assert.Contains("'!$L$2, 3, ", text.Split(CChar(vbLf)).Single(Function(line) line.StartsWith("  name DynamicRange2 ")))
     End Sub
 End Class
