@@ -188,7 +188,7 @@ Public Class WeldaRioReaderInterface
                         If Not ((status.mSerialNumber(i) >= "A"c) And (status.mSerialNumber(i) <= "Z"c)) _
                         And Not ((status.mSerialNumber(i) >= "a"c) And (status.mSerialNumber(i) <= "z"c)) _
                         And Not ((status.mSerialNumber(i) >= "0"c) And (status.mSerialNumber(i) <= "9"c)) _
-                        And Not (status.mSerialNumber(0) = " "c) Then
+                        And Not (status.mSerialNumber(i) = " "c) Then
                             extendedASCIICharFlag = False
                             Exit For
                         End If
@@ -287,10 +287,10 @@ Public Class WeldaRioReaderInterface
                 reader.ReBind((Me._hidAgent))
             Next
             ' Raised whether or not any reader owned the closed handle. An exception above skips
-            ' it silently.
+            ' it and is logged.
             RaiseEvent DeviceDisconnected(Me, New DeviceConnectionEventArgs(DeviceType.Reader))
         Catch ex As Exception
-
+            My.Application.Log.WriteException(ex, TraceEventType.Error, "WeldaRioReaderInterface.HIDagent_OnCloseIntf")
         End Try
     End Sub
 
@@ -300,7 +300,7 @@ Public Class WeldaRioReaderInterface
             ' Each interface this opens arrives later through OnOpenIntf.
             _hidAgent.OpenAllMatchingIntfs()
         Catch ex As Exception
-            'bury the exception
+            My.Application.Log.WriteException(ex, TraceEventType.Error, "WeldaRioReaderInterface.HIDagent_OnConnect")
         End Try
 
     End Sub
@@ -346,7 +346,7 @@ Public Class WeldaRioReaderInterface
 
 
         Catch ex As Exception
-            ' bury the exception
+            My.Application.Log.WriteException(ex, TraceEventType.Error, "WeldaRioReaderInterface.HIDagent_OnOpen")
         End Try
     End Sub
 
