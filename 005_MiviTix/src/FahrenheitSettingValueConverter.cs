@@ -39,7 +39,8 @@ namespace MiviTix
         }
 
         /// <summary>
-        /// Return the value to convert back, along with the Fahrenheit setting.
+        /// Return the value to convert back to the temperature slot that Convert shows (Fahrenheit
+        /// at index 2, Celsius at index 0), along with the Fahrenheit setting at index 1.
         /// </summary>
         /// <param name="value"></param>
         /// <param name="targetTypes"></param>
@@ -48,7 +49,8 @@ namespace MiviTix
         /// <returns></returns>
         public object[] ConvertBack(object value, Type[] targetTypes, object parameter, System.Globalization.CultureInfo culture)
         {
-            return new object[] { value, false, Settings.Default.IsApplicationDisplayFahrenheitEnabled };
+            bool isFahrenheit = Settings.Default.IsApplicationDisplayFahrenheitEnabled;
+            return new object[] { isFahrenheit ? Binding.DoNothing : value, isFahrenheit, isFahrenheit ? value : Binding.DoNothing };
         }
     }
 }

@@ -11,7 +11,7 @@ namespace MiviTix
         public decimal mktValue = 0;
         public decimal minTemperature, maxTemperature, avgTemperature = 0, stdDeviation = 0;
         public int totalTimeWithinRange = 0, totalTime = 0;
-        public decimal topDegreeMinutes = 0;
+        public decimal topDegreeMinutes = 0, bottomDegreeMinutes = 0;
 
         public int totalTimeOutsideTopLimit = 0, totalTimeOutsideBottomLimit = 0;
 
@@ -43,8 +43,8 @@ namespace MiviTix
                     new ExcursionStatusClass(),new ExcursionStatusClass() 
                 };
 
-            //this flag will be set to true upon the beginning during a below top or below bottom limit excursion
-            bool hasExcursionBeenLoggedOnce = false;
+            //each cumulative alert (0 top, 1 bottom) is logged once, on the excursion that reaches its delay
+            bool[] hasExcursionBeenLoggedOnce = new bool[2];
 
             minTemperature = 999.99M;
             maxTemperature = -999.99M;
@@ -83,8 +83,8 @@ namespace MiviTix
                     }
                     excursionStatus[0].minutesOut += Label.HistorySampleRate;
                     totalTimeOutsideTopLimit += Label.HistorySampleRate;
-                    if ((label.Header.TopAlert.IsConsecutive && totalTimeOutsideTopLimit >= label.Header.WaitBeforeAlert) ||
-                            (!label.Header.TopAlert.IsConsecutive && excursionStatus[0].minutesOut >= label.Header.WaitBeforeAlert))
+                    if ((label.Header.TopAlert.IsConsecutive && excursionStatus[0].minutesOut >= label.Header.TopAlert.DelayBeforeAlert) ||
+                            (!label.Header.TopAlert.IsConsecutive && totalTimeOutsideTopLimit >= label.Header.TopAlert.DelayBeforeAlert))
                     {
                         if (label.Header.TopAlert.IsConsecutive)
                         {
@@ -94,9 +94,9 @@ namespace MiviTix
                                 excursionStatus[0].CurrentExcursion.iSoftAlert = i;
                             }
                         }
-                        else if (!hasExcursionBeenLoggedOnce)
+                        else if (!hasExcursionBeenLoggedOnce[0])
                         {
-                            hasExcursionBeenLoggedOnce = true;
+                            hasExcursionBeenLoggedOnce[0] = true;
                             excursionStatus[0].CurrentExcursion.isAlert = true;
                             excursionStatus[0].CurrentExcursion.iSoftAlert = i;
                         }
@@ -107,20 +107,18 @@ namespace MiviTix
                     CheckEndOfExcursion(i,0,excursionStatus,label);
                 }
 
-                hasExcursionBeenLoggedOnce = false;
-
                 if ((label.Header.BottomAlert.IsOverAlertType == true && listOfSoftDataPoints[i].Temp > label.Header.BottomAlert.TemperatureLimit) ||
                    (label.Header.BottomAlert.IsOverAlertType != null && label.Header.BottomAlert.IsOverAlertType == false && listOfSoftDataPoints[i].Temp < label.Header.BottomAlert.TemperatureLimit))
                 {
-                    topDegreeMinutes += Label.HistorySampleRate * Math.Abs(listOfSoftDataPoints[i].Temp - label.Header.BottomAlert.TemperatureLimit);
+                    bottomDegreeMinutes += Label.HistorySampleRate * Math.Abs(listOfSoftDataPoints[i].Temp - label.Header.BottomAlert.TemperatureLimit);
                     if (excursionStatus[1].minutesOut == 0)
                     {
                         excursionStatus[1].CurrentExcursion = new Excursion() { iSoftStart = i };
                     }
                     excursionStatus[1].minutesOut += Label.HistorySampleRate;
                     totalTimeOutsideBottomLimit += Label.HistorySampleRate;
-                    if ((label.Header.BottomAlert.IsConsecutive && totalTimeOutsideBottomLimit >= label.Header.WaitBeforeAlert) ||
-                       (!label.Header.BottomAlert.IsConsecutive && excursionStatus[1].minutesOut >= label.Header.WaitBeforeAlert))
+                    if ((label.Header.BottomAlert.IsConsecutive && excursionStatus[1].minutesOut >= label.Header.BottomAlert.DelayBeforeAlert) ||
+                       (!label.Header.BottomAlert.IsConsecutive && totalTimeOutsideBottomLimit >= label.Header.BottomAlert.DelayBeforeAlert))
                     {
                         if (label.Header.BottomAlert.IsConsecutive)
                         {
@@ -130,9 +128,9 @@ namespace MiviTix
                                 excursionStatus[1].CurrentExcursion.iSoftAlert = i;
                             }
                         }
-                        else if (!hasExcursionBeenLoggedOnce)
+                        else if (!hasExcursionBeenLoggedOnce[1])
                         {
-                            hasExcursionBeenLoggedOnce = true;
+                            hasExcursionBeenLoggedOnce[1] = true;
                             excursionStatus[1].CurrentExcursion.isAlert = true;
                             excursionStatus[1].CurrentExcursion.iSoftAlert = i;
                         }

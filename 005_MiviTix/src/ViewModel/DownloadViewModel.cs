@@ -465,6 +465,10 @@ namespace MiviTix.ViewModel
                 {
                     _labelDownloadBackgroundWorker.RunWorkerAsync(savePath);
                 }
+                else
+                {
+                    ProgressBarVisibility = Visibility.Collapsed;
+                }
             }
         }
 
@@ -585,7 +589,7 @@ namespace MiviTix.ViewModel
 
                         // If a device turn off failed or a label extraction code failed, don't show an Alert Type since it can't be fully trusted.
                         uint ProblemWithLabelExtraction = (uint)ControlCodes.DeviceTurnOffFailed | (uint)ControlCodes.CalculationsFailed;
-                        if ((retCode & ProblemWithLabelExtraction) == ProblemWithLabelExtraction)
+                        if ((retCode & ProblemWithLabelExtraction) != 0)
                         {
                             label.Header.TopAlert.IsOverAlertType = label.Header.BottomAlert.IsOverAlertType = null;
                         }

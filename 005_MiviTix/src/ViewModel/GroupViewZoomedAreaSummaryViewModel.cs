@@ -19,8 +19,8 @@ namespace MiviTix.ViewModel
         decimal timeWithinRangePercentage;
         decimal timeOutsideTopLimitPercentage;
         decimal timeOutsideBottomLimitPercentage;
-        decimal maximumTemperature;
-        decimal minimumTemperature;
+        decimal? maximumTemperature;
+        decimal? minimumTemperature;
 
         /// <summary>
         /// Loop through all labels within the label collection and perform the
@@ -36,13 +36,12 @@ namespace MiviTix.ViewModel
             int totalTimeOutsideBottomLimit = 0;
             int totalTime = 0;
 
-            Statistics labelStatistics = new Statistics();
-
             foreach(LabelViewModel labelViewModel in AllLabels)
             {
                 //Get statistics (percentage).
                 if(labelViewModel.IsSelected)
                 {
+                    Statistics labelStatistics = new Statistics();
                     labelStatistics.Calc(labelViewModel.Label);
 
                     totalTimeWithinRange += labelStatistics.totalTimeWithinRange;
@@ -57,14 +56,18 @@ namespace MiviTix.ViewModel
                 //Calculate and store the percentages.
                 if (totalTime > 0)
                 {
-                    timeWithinRangePercentage = Decimal.Round((decimal)totalTimeWithinRange / totalTime, 1);
-                    timeOutsideTopLimitPercentage = Decimal.Round((decimal)totalTimeOutsideTopLimit / totalTime, 1);
-                    timeOutsideBottomLimitPercentage = Decimal.Round((decimal)totalTimeOutsideBottomLimit / totalTime, 1);
+                    timeWithinRangePercentage = Decimal.Round(100M * totalTimeWithinRange / totalTime, 1);
+                    timeOutsideTopLimitPercentage = Decimal.Round(100M * totalTimeOutsideTopLimit / totalTime, 1);
+                    timeOutsideBottomLimitPercentage = Decimal.Round(100M * totalTimeOutsideBottomLimit / totalTime, 1);
+                }
+                else
+                {
+                    timeWithinRangePercentage = timeOutsideTopLimitPercentage = timeOutsideBottomLimitPercentage = 0;
                 }
 
-                //Calculate min/max temperature of the selected sensors.
-                maximumTemperature = maxTempTemp;
-                minimumTemperature = minTempTemp;
+                //Calculate min/max temperature of the selected sensors; none without a counted reading.
+                maximumTemperature = totalTime > 0 ? maxTempTemp : (decimal?)null;
+                minimumTemperature = totalTime > 0 ? minTempTemp : (decimal?)null;
             }
             
         }

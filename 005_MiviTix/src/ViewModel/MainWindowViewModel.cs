@@ -70,6 +70,8 @@ namespace MiviTix.ViewModel
 
             _deleteRecordsCommand = new RelayCommand((param) => this.DeleteRecords(param));
 
+            _backgroundWorker.DoWork += ClearReader;
+            _backgroundWorker.RunWorkerCompleted += GetDeviceStatus;
             _clearReaderCommand = new RelayCommand((param) => this.InitiateClearReader(param),
                                                     (param) => !this._downloadViewModel.IsLabelDownloadInProgress(param));
 
@@ -95,9 +97,6 @@ namespace MiviTix.ViewModel
             MessageBoxResult result = System.Windows.MessageBox.Show("All labels will be erased from the reader and no data will be downloaded.  Continue clearing the reader?", "Clear Reader Now?", MessageBoxButton.YesNo, MessageBoxImage.Exclamation);
             if (result == MessageBoxResult.Yes)
             {
-                _backgroundWorker.DoWork += ClearReader;
-                _backgroundWorker.RunWorkerCompleted += GetDeviceStatus;
-
                 _downloadViewModel.Status = "Clearing Reader";
 
                 _backgroundWorker.RunWorkerAsync();
