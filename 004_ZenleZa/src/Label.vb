@@ -295,13 +295,13 @@ Partial Public Class Label
             End If
 
             xml.Add(New XElement(XName.Get("Statistics"),
-            New XAttribute(XName.Get("MinimumTemperature"), Statistics.MinimumTemperature),
-            New XAttribute(XName.Get("MaximumTemperature"), Statistics.MaximumTemperature),
+            New XAttribute(XName.Get("MinimumTemperature"), IIf(Statistics.MinimumTemperature IsNot Nothing, Statistics.MinimumTemperature, "")),
+            New XAttribute(XName.Get("MaximumTemperature"), IIf(Statistics.MaximumTemperature IsNot Nothing, Statistics.MaximumTemperature, "")),
             New XAttribute(XName.Get("AverageTemperature"), Statistics.AverageTemperature),
             New XAttribute(XName.Get("AlertTopDegreeMinutes"), IIf(Statistics.AlertTopDegreeMinutes IsNot Nothing, Statistics.AlertTopDegreeMinutes, "")),
             New XAttribute(XName.Get("AlertBottomDegreeMinutes"), IIf(Statistics.AlertBottomDegreeMinutes IsNot Nothing, Statistics.AlertBottomDegreeMinutes, "")),
             New XAttribute(XName.Get("StandardDeviation"), Statistics.StandardDeviation),
-            New XAttribute(XName.Get("MeanKineticTemperature"), Statistics.MeanKineticTemperature),
+            New XAttribute(XName.Get("MeanKineticTemperature"), IIf(Statistics.MeanKineticTemperature IsNot Nothing, Statistics.MeanKineticTemperature, "")),
             New XAttribute(XName.Get("TimeOutsideTopAlert"), timeoutsidehighalert),
             New XAttribute(XName.Get("TimeOutsideBottomAlert"), timeoutsidelowalert),
             New XAttribute(XName.Get("TimeWithinSpec"), New TimeSpan(0, Statistics.TimeWithinSpec, 0))

@@ -181,5 +181,11 @@ Public Class LabelModelTests
         label.SoftDataPoints(0) = New Label.SoftDataPoint With {.Time = label.SoftDataPoints(0).Time, .Temp = 5D}
         xml = XDocument.Parse(label.ToXml()).Root
         Assert.Equal("", xml.Element("TemperatureLog").Element("Point").@PQIPct)
+
+        ' A label with no counted reading has no extremes.
+        Call New LabelImage().Parse(label)
+        label.ReceivingInfo.SetReceivingDateTime(Date.UtcNow)
+        label.Statistics.GenerateStatisticsAndExcursions(label)
+        Assert.Equal("", XDocument.Parse(label.ToXml()).Root.Element("Statistics").@MinimumTemperature)
     End Sub
 End Class
