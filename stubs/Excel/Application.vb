@@ -2,8 +2,8 @@
 ''' Stand-in for Microsoft Excel, found by CreateObject("Excel.Application") through its ProgId. It
 ''' keeps the workbook that a program builds through late binding (sheets, cells, styles by name,
 ''' fonts, hidden columns, charts with their series and titles, names, form controls), and SaveAs
-''' writes it as plain text: each sheet with its state, hidden columns, non-empty cells and names, then each
-''' of its charts' title and series. Workbooks.Add needs the template file, as Excel does. Only the
+''' writes it as plain text: each sheet with its state, hidden columns, non-empty cells and names,
+''' then each of its charts' title and series. Workbooks.Add needs the template file, as Excel does. Only the
 ''' members the report exporter calls are here.
 ''' </summary>
 <ComVisible(True), ProgId("Excel.Application")>
