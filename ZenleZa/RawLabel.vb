@@ -137,7 +137,7 @@ Public Class RawLabel
         Private _sizeOfEEPROM As Integer
         Private _sizeOfHeader As Int16
         Private _numBlocksInLabel As Integer
-        Private _isStopBitSet As Object 'Boolean?
+        Private _isStopBitSet As Boolean?
         Private Const ADDRESSLABELFWMAJORVERSIONADDRESS = 63
         Private Const ADDRESSLABELFWMINORVERSIONADDRESS = 62
         Private _rawHeader() As Byte
@@ -164,7 +164,7 @@ Public Class RawLabel
 
         Public ReadOnly Property IsStopBitSet As Boolean?
             Get
-                Return CType(_isStopBitSet, Boolean?)
+                Return _isStopBitSet
             End Get
         End Property
 
@@ -174,7 +174,7 @@ Public Class RawLabel
 
             ' Fewer than two blocks cannot hold even the smallest header.
             If dataBlocks.Count * RAWBLOCKSIZE < 128 Then
-                Return &H3000000UI 'The label is completely empty
+                Return PDIError.LABELDATAINSUFFICIENT 'The label is completely empty
             End If
 
             Dim headerSize(1) As Byte
@@ -186,7 +186,7 @@ Public Class RawLabel
             _sizeOfHeader = BitConverter.ToInt16(headerSize, 0)
             ' Accepted sizes are 128, 192 and so on up to 512: two to eight whole blocks.
             If _sizeOfHeader < 128 OrElse _sizeOfHeader > 512 OrElse _sizeOfHeader Mod 64 <> 0 Then
-                Return &H5000000UI
+                Return PDIError.SIZEOFHEADERINVALID
             Else
                 ' Length = header bytes minus two checksum bytes per block minus the two bytes
                 ' block 0 skips; 2 * size \ 64 binds as (2 * size) \ 64. Example: 128 gives 128 -
@@ -195,7 +195,7 @@ Public Class RawLabel
             End If
 
             If dataBlocks.Count * RAWBLOCKSIZE < _sizeOfHeader Then
-                Return &H3000000UI 'the header is missing some data
+                Return PDIError.LABELDATAINSUFFICIENT 'the header is missing some data
             End If
 
             _numBlocksInLabel = dataBlocks.Count
@@ -208,11 +208,11 @@ Public Class RawLabel
 
             ' Firmware below 3 is rejected; later steps branch on these bytes: 3 for the seconds
             ' unit, 4.16 and up for a third time byte, 5 and up for the stop bit.
-            _labelFWMajorVersion = CByte(_rawHeader(ADDRESSLABELFWMAJORVERSIONADDRESS))
+            _labelFWMajorVersion = _rawHeader(ADDRESSLABELFWMAJORVERSIONADDRESS)
             _labelFWMinorVersion = _rawHeader(ADDRESSLABELFWMINORVERSIONADDRESS)
 
             If _labelFWMajorVersion < 3 Then
-                Return &H4000000UI
+                Return PDIError.LABELVERSIONNOTSUPPORTED
             End If
 
             Return 0UI
@@ -236,7 +236,7 @@ Public Class RawLabel
                 ' An impossible month, day or time makes the DateTime constructor throw
                 ' ArgumentOutOfRangeException, which derives from ArgumentException and lands
                 ' here.
-                Return &H6000000UI
+                Return PDIError.LABELPROGRAMMINGDATEINVALID
             End Try
 
             If activationDate > New DateTime(2008, 3, 30, 1, 0, 0) And activationDate <= New DateTime(2008, 7, 1, 6, 0, 0) Then
@@ -291,7 +291,7 @@ Public Class RawLabel
 
             ' More bytes were read than the label reports as its memory size.
             If SizeOfEEPROM < _numBlocksInLabel * RAWBLOCKSIZE Then
-                Return &H7000000UI
+                Return PDIError.SIZEOFEEPROMINVALID
             End If
 
             _isStopBitSet = Nothing
@@ -313,10 +313,10 @@ Public Class RawLabel
                 ' fields always end up filled.
                 If Not GetValidHeaderString(50, 6, .PartNumber) Then
                     .CustomerNumber = "0000" 'default to 0000 if part number is not valid
-                    result = &H100000UI
+                    result = PDIError.PRODUCTNUMBERINVALID
                 ElseIf Not GetValidHeaderString(56, 4, .CustomerNumber) Then
                     .PartNumber = "000000" 'default to 000000 if customer number is not valid
-                    result = &H100000UI
+                    result = PDIError.PRODUCTNUMBERINVALID
                 End If
             End With
 
@@ -328,17 +328,17 @@ Public Class RawLabel
             ' A limit outside -49 to 99 degrees disables both alerts, not only the bad one.
             If IsTemperatureOutOfAllowedRange(label.Header.BottomAlert.TemperatureLimit) Or _
                         IsTemperatureOutOfAllowedRange(label.Header.TopAlert.TemperatureLimit) Then
-                result = &H300000UI
+                result = PDIError.ALERTTEMPERATUREINVALID
                 DisableAlert(label.Header.BottomAlert)
                 DisableAlert(label.Header.TopAlert)
             End If
 
             If IsNextAddressCorrupt() Then
-                result = &H400000UI
+                result = PDIError.NEXTADDRESSINVALID
             End If
 
             If Not GetValidSerialNumberString(41, 6, label.SerialNumber) Then
-                result = &H600000UI
+                result = PDIError.SERIALNUMBERINVALID
             End If
 
             Return result
@@ -551,14 +551,14 @@ Public Class RawLabel
 
         ' An empty label skips the checksum checks; every other fatal code still reaches them, so
         ' a checksum failure can be reported together with it.
-        If result = &H3000000UI Then
+        If result = PDIError.LABELDATAINSUFFICIENT Then
             Return result
         End If
 
-        If (result And &HF000000UI) = 0UI Then
+        If (result And PDIError.FATALERRORMASK) = 0UI Then
             result = _header.ParseHeader(label)
 
-            If (result And &HF000000UI) = 0UI Then
+            If (result And PDIError.FATALERRORMASK) = 0UI Then
                 Dim dataParseResult As UInt32
                 dataParseResult = ParseData(label)
 
@@ -573,12 +573,12 @@ Public Class RawLabel
         If labelCheckSumIndex IsNot Nothing Then
             ' A label checksum failure takes precedence and returns at once; warning codes are
             ' dropped, and only a fatal code is kept next to the block index.
-            Return &H20000000UI Or labelCheckSumIndex.Value Or CUInt(IIf((result And &HF000000UI) <> 0UI, result, 0))
+            Return PDIError.LABELCHECKSUMINVALID Or labelCheckSumIndex.Value Or CUInt(IIf((result And PDIError.FATALERRORMASK) <> 0UI, result, 0))
         End If
 
         readerChecksumIndex = ValidateReaderChecksums()
         If readerChecksumIndex IsNot Nothing Then
-            result = &H10000000UI Or readerChecksumIndex.Value Or CUInt(IIf((result And &HF000000UI) <> 0UI, result, 0))
+            result = PDIError.READERCHECKSUMINVALID Or readerChecksumIndex.Value Or CUInt(IIf((result And PDIError.FATALERRORMASK) <> 0UI, result, 0))
         End If
 
         Return result
@@ -651,7 +651,7 @@ Public Class RawLabel
                 temperature = temperature / 10
 
                 If IsTemperatureOutOfAllowedRange(temperature) Then
-                    retVal = &H200000UI
+                    retVal = PDIError.HARDDATAPOINTTEMPERATUREINVALID
                 End If
 
                 label.DataPoints.Add(New DataPoint With {
@@ -687,7 +687,7 @@ Public Class RawLabel
                     End If
                 End If
             Else
-                Return &H500000UI
+                Return PDIError.HARDDATAPOINTCOUNTINVALID
             End If
 
             'this also works for counts != 0.  When count is zero, it will add zero and won't have any effect
