@@ -52,7 +52,7 @@ Public Class Statistics
         Dim variance As Decimal = 0
 
         Dim count As Integer = 0 'Amount of soft data point objects included in calculations
-        Dim totalSeconds As Long = 0 'total seconds since start of data
+        Dim totalMinutes As Long = 0 'minutes since start of data
 
         ''''''''''''''''''''' CALCULATE THE UNKNOWN ''''''''''''''''''''''''
         If label.Header.BottomAlert.IsOverAlertType IsNot Nothing Then
@@ -72,8 +72,8 @@ Public Class Statistics
             ' Readings are skipped while the counter is at or below WaitBeforeAlert. With a wait
             ' of 10, readings 0 to 2 are skipped and reading 3 is the first counted. Even with a
             ' wait of 0, reading 0 is skipped.
-            If totalSeconds <= label.Header.WaitBeforeAlert Then
-                totalSeconds += 5
+            If totalMinutes <= label.Header.WaitBeforeAlert Then
+                totalMinutes += 5
             Else
                 count += 1
                 If _softDataCoolDownEndIndex = -1 Then
