@@ -164,57 +164,55 @@ Friend Class THIDReader
         FOutputRptC_Index = -1
         FOutputRptD_Index = -1
 
-        ' The first DoCreate argument matches each variable's RPT_TYPE constant: 0 for input, 1
-        ' for output.
-        FNumBytes.DoCreate(0, NUMBYTES_USG_PG, NUMBYTES_USG, NUMBYTES_IDENTITY, NUMBYTES_NAME)
+        FNumBytes.DoCreate(NUMBYTES_RPT_TYPE, NUMBYTES_USG_PG, NUMBYTES_USG, NUMBYTES_IDENTITY, NUMBYTES_NAME)
         Variable(0) = FNumBytes
 
-        FReceivedBlockID.DoCreate(0, RECEIVEDBLOCKID_USG_PG, RECEIVEDBLOCKID_USG, RECEIVEDBLOCKID_IDENTITY, RECEIVEDBLOCKID_NAME)
+        FReceivedBlockID.DoCreate(RECEIVEDBLOCKID_RPT_TYPE, RECEIVEDBLOCKID_USG_PG, RECEIVEDBLOCKID_USG, RECEIVEDBLOCKID_IDENTITY, RECEIVEDBLOCKID_NAME)
         Variable(1) = FReceivedBlockID
 
-        FReceivedLabelID.DoCreate(0, RECEIVEDLABELID_USG_PG, RECEIVEDLABELID_USG, RECEIVEDLABELID_IDENTITY, RECEIVEDLABELID_NAME)
+        FReceivedLabelID.DoCreate(RECEIVEDLABELID_RPT_TYPE, RECEIVEDLABELID_USG_PG, RECEIVEDLABELID_USG, RECEIVEDLABELID_IDENTITY, RECEIVEDLABELID_NAME)
         Variable(2) = FReceivedLabelID
 
-        FLabelChecksum.DoCreate(0, LABELCHECKSUM_USG_PG, LABELCHECKSUM_USG, LABELCHECKSUM_IDENTITY, LABELCHECKSUM_NAME)
+        FLabelChecksum.DoCreate(LABELCHECKSUM_RPT_TYPE, LABELCHECKSUM_USG_PG, LABELCHECKSUM_USG, LABELCHECKSUM_IDENTITY, LABELCHECKSUM_NAME)
         Variable(3) = FLabelChecksum
 
-        FReaderChecksum.DoCreate(0, READERCHECKSUM_USG_PG, READERCHECKSUM_USG, READERCHECKSUM_IDENTITY, READERCHECKSUM_NAME)
+        FReaderChecksum.DoCreate(READERCHECKSUM_RPT_TYPE, READERCHECKSUM_USG_PG, READERCHECKSUM_USG, READERCHECKSUM_IDENTITY, READERCHECKSUM_NAME)
         Variable(4) = FReaderChecksum
 
-        FReceivedData.DoCreate(0, RECEIVEDDATA_USG_PG, RECEIVEDDATA_USG, RECEIVEDDATA_IDENTITY, RECEIVEDDATA_NAME)
+        FReceivedData.DoCreate(RECEIVEDDATA_RPT_TYPE, RECEIVEDDATA_USG_PG, RECEIVEDDATA_USG, RECEIVEDDATA_IDENTITY, RECEIVEDDATA_NAME)
         Variable(5) = FReceivedData
 
-        FRequestedLabelID.DoCreate(1, REQUESTEDLABELID_USG_PG, REQUESTEDLABELID_USG, REQUESTEDLABELID_IDENTITY, REQUESTEDLABELID_NAME)
+        FRequestedLabelID.DoCreate(REQUESTEDLABELID_RPT_TYPE, REQUESTEDLABELID_USG_PG, REQUESTEDLABELID_USG, REQUESTEDLABELID_IDENTITY, REQUESTEDLABELID_NAME)
         Variable(6) = FRequestedLabelID
 
-        FRequestedBlockID.DoCreate(1, REQUESTEDBLOCKID_USG_PG, REQUESTEDBLOCKID_USG, REQUESTEDBLOCKID_IDENTITY, REQUESTEDBLOCKID_NAME)
+        FRequestedBlockID.DoCreate(REQUESTEDBLOCKID_RPT_TYPE, REQUESTEDBLOCKID_USG_PG, REQUESTEDBLOCKID_USG, REQUESTEDBLOCKID_IDENTITY, REQUESTEDBLOCKID_NAME)
         Variable(7) = FRequestedBlockID
 
-        FLabelID.DoCreate(0, LABELID_USG_PG, LABELID_USG, LABELID_IDENTITY, LABELID_NAME)
+        FLabelID.DoCreate(LABELID_RPT_TYPE, LABELID_USG_PG, LABELID_USG, LABELID_IDENTITY, LABELID_NAME)
         Variable(8) = FLabelID
 
-        FSerialNumber.DoCreate(0, SERIALNUMBER_USG_PG, SERIALNUMBER_USG, SERIALNUMBER_IDENTITY, SERIALNUMBER_NAME)
+        FSerialNumber.DoCreate(SERIALNUMBER_RPT_TYPE, SERIALNUMBER_USG_PG, SERIALNUMBER_USG, SERIALNUMBER_IDENTITY, SERIALNUMBER_NAME)
         Variable(9) = FSerialNumber
 
-        FNumBlocks.DoCreate(0, NUMBLOCKS_USG_PG, NUMBLOCKS_USG, NUMBLOCKS_IDENTITY, NUMBLOCKS_NAME)
+        FNumBlocks.DoCreate(NUMBLOCKS_RPT_TYPE, NUMBLOCKS_USG_PG, NUMBLOCKS_USG, NUMBLOCKS_IDENTITY, NUMBLOCKS_NAME)
         Variable(10) = FNumBlocks
 
-        FStatusRequestLabelID.DoCreate(1, STATUSREQUESTLABELID_USG_PG, STATUSREQUESTLABELID_USG, STATUSREQUESTLABELID_IDENTITY, STATUSREQUESTLABELID_NAME)
+        FStatusRequestLabelID.DoCreate(STATUSREQUESTLABELID_RPT_TYPE, STATUSREQUESTLABELID_USG_PG, STATUSREQUESTLABELID_USG, STATUSREQUESTLABELID_IDENTITY, STATUSREQUESTLABELID_NAME)
         Variable(11) = FStatusRequestLabelID
 
-        FChecksumStatus.DoCreate(0, CHECKSUMSTATUS_USG_PG, CHECKSUMSTATUS_USG, CHECKSUMSTATUS_IDENTITY, CHECKSUMSTATUS_NAME)
+        FChecksumStatus.DoCreate(CHECKSUMSTATUS_RPT_TYPE, CHECKSUMSTATUS_USG_PG, CHECKSUMSTATUS_USG, CHECKSUMSTATUS_IDENTITY, CHECKSUMSTATUS_NAME)
         Variable(12) = FChecksumStatus
 
-        FLabelIDStatus.DoCreate(0, LABELIDSTATUS_USG_PG, LABELIDSTATUS_USG, LABELIDSTATUS_IDENTITY, LABELIDSTATUS_NAME)
+        FLabelIDStatus.DoCreate(LABELIDSTATUS_RPT_TYPE, LABELIDSTATUS_USG_PG, LABELIDSTATUS_USG, LABELIDSTATUS_IDENTITY, LABELIDSTATUS_NAME)
         Variable(13) = FLabelIDStatus
 
-        FStatusRequest.DoCreate(1, STATUSREQUEST_USG_PG, STATUSREQUEST_USG, STATUSREQUEST_IDENTITY, STATUSREQUEST_NAME)
+        FStatusRequest.DoCreate(STATUSREQUEST_RPT_TYPE, STATUSREQUEST_USG_PG, STATUSREQUEST_USG, STATUSREQUEST_IDENTITY, STATUSREQUEST_NAME)
         Variable(14) = FStatusRequest
 
-        FEraseRequest.DoCreate(1, ERASEREQUEST_USG_PG, ERASEREQUEST_USG, ERASEREQUEST_IDENTITY, ERASEREQUEST_NAME)
+        FEraseRequest.DoCreate(ERASEREQUEST_RPT_TYPE, ERASEREQUEST_USG_PG, ERASEREQUEST_USG, ERASEREQUEST_IDENTITY, ERASEREQUEST_NAME)
         Variable(15) = FEraseRequest
 
-        FFirmwareUpgradeRequest.DoCreate(1, FIRMWAREUPGRADEREQUEST_USG_PG, FIRMWAREUPGRADEREQUEST_USG, FIRMWAREUPGRADEREQUEST_IDENTITY, FIRMWAREUPGRADEREQUEST_NAME)
+        FFirmwareUpgradeRequest.DoCreate(FIRMWAREUPGRADEREQUEST_RPT_TYPE, FIRMWAREUPGRADEREQUEST_USG_PG, FIRMWAREUPGRADEREQUEST_USG, FIRMWAREUPGRADEREQUEST_IDENTITY, FIRMWAREUPGRADEREQUEST_NAME)
         Variable(16) = FFirmwareUpgradeRequest
         mlClassDebugID = modClassIDGenerator.GetNextClassDebugID()
 
@@ -247,10 +245,7 @@ Friend Class THIDReader
         Dim i As Short
         Dim lOneVar As TOneHidVar
 
-        ' ERASEREQUEST_USG is &H10, which is 16, so this loop visits Variable(0) through
-        ' Variable(16), the 17 slots filled in Class_Initialize_Renamed. A variable stored at
-        ' index 17 or above would not be visited.
-        For i = 0 To ERASEREQUEST_USG
+        For i = 0 To NUM_OF_VARS - 1
             lOneVar = Variable(i)
             ' UnBindRpt runs before UnBind because it matches on the variable's current report
             ' index and report type.
@@ -308,11 +303,10 @@ Friend Class THIDReader
     ''' of variables still unbound.
     ''' </summary>
     Public Function ReBind(ByRef AHIDagent As Object) As Integer
-        Dim nOriStartUnBindVarCount As Integer
         Dim lOneVar As TOneHidVar
         Dim i As Integer
 
-        For i = 0 To ERASEREQUEST_USG
+        For i = 0 To NUM_OF_VARS - 1
             lOneVar = Variable(i)
             UnBindRpt(lOneVar)
             lOneVar.UnBind()
@@ -389,21 +383,20 @@ Friend Class THIDReader
     Public Function ReadInputRptA() As Boolean
         'Read Input Report A to get labelID, inuse, serialNumber, numBytes, numBlocks, checkSumStatus
         Dim Index As Integer
-        Dim ret2, ret As Boolean
-        ret2 = False
+        Dim ret As Boolean
+        ret = False
         If FInputRptA_Index >= 0 Then
             HIDagent.SetCurrentRptNum(FInputRptA_Index)
-            ret2 = HIDagent.ReadAndUnpackRpt()
+            ret = HIDagent.ReadAndUnpackRpt()
 
             ' The serial values are copied out of the agent whether or not the read succeeded, so
-            ' callers go by the return value. The range 0 to 9 covers SERIALNUMBER_REPORT_COUNT,
-            ' &HA = 10.
+            ' callers go by the return value.
             HIDagent.SetCurrentVarNum(FSerialNumber_Index)
-            For Index = 0 To 9
+            For Index = 0 To SERIALNUMBER_REPORT_COUNT - 1
                 SerialNumber_Array(Index) = HIDagent.GetCurrentVar_ValArray(Index)
             Next
         End If
-        ReadInputRptA = ret2
+        ReadInputRptA = ret
     End Function
 
     ''' <summary>
@@ -428,20 +421,18 @@ Friend Class THIDReader
 
     Public Function ReadInputRptB() As Boolean
         Dim Index As Integer
-        Dim ret2, ret As Boolean
-        ret2 = False
+        Dim ret As Boolean
+        ret = False
         If FInputRptB_Index >= 0 Then
             HIDagent.SetCurrentRptNum(FInputRptB_Index)
-            ret2 = HIDagent.ReadAndUnpackRpt()
+            ret = HIDagent.ReadAndUnpackRpt()
 
             HIDagent.SetCurrentVarNum(FReceivedData_Index)
-            ' The range 0 to 61 covers the 62 elements of ReceivedData_Array
-            ' (RECEIVEDDATA_REPORT_COUNT is &H3E = 62).
-            For Index = 0 To 61
+            For Index = 0 To RECEIVEDDATA_REPORT_COUNT - 1
                 ReceivedData_Array(Index) = HIDagent.GetCurrentVar_ValArray(Index)
             Next
         End If
-        ReadInputRptB = ret2
+        ReadInputRptB = ret
     End Function
 
     Public Function SendDataRequest(ByVal labelID As Byte, ByVal blockID As Byte) As Boolean
@@ -453,13 +444,13 @@ Friend Class THIDReader
     End Function
 
     Public Function WriteOutputRptC() As Boolean
-        Dim ret, ret2 As Boolean
-        ret2 = False
+        Dim ret As Boolean
+        ret = False
         If FOutputRptC_Index >= 0 Then
             HIDagent.SetCurrentRptNum(FOutputRptC_Index)
-            ret2 = HIDagent.PackAndSendRpt()
+            ret = HIDagent.PackAndSendRpt()
         End If
-        WriteOutputRptC = ret2
+        WriteOutputRptC = ret
     End Function
 
     ''' <summary>
@@ -500,7 +491,6 @@ Friend Class THIDReader
             EraseRequest.UnScaledValue() = eraseReq
             retry = retry + 1
             If retry > 4 Then
-                retry = retry
                 Return False
             End If
 
@@ -512,7 +502,6 @@ Friend Class THIDReader
             StatusRequest.UnScaledValue() = statusReq
             retry = retry + 1
             If retry > 4 Then
-                retry = retry
                 Return False
             End If
         Loop
@@ -523,7 +512,6 @@ Friend Class THIDReader
             StatusRequestLabelID.UnScaledValue() = labelId
             retry = retry + 1
             If retry > 4 Then
-                retry = retry
                 Return False
             End If
         Loop
@@ -533,7 +521,6 @@ Friend Class THIDReader
             FirmwareUpgradeRequest.UnScaledValue() = fwUpReq
             retry = retry + 1
             If retry > 4 Then
-                retry = retry
                 Return False
             End If
         Loop
@@ -542,34 +529,34 @@ Friend Class THIDReader
     End Function
 
     Public Function WriteOutputRptD() As Boolean
-        Dim ret, ret2 As Boolean
-        ret2 = False
+        Dim ret As Boolean
+        ret = False
         If FOutputRptD_Index >= 0 Then
             HIDagent.SetCurrentRptNum(FOutputRptD_Index)
-            ret2 = HIDagent.PackAndSendRpt()
+            ret = HIDagent.PackAndSendRpt()
         End If
-        WriteOutputRptD = ret2
+        WriteOutputRptD = ret
     End Function
 
     Public Function ReadAllReports() As Boolean
-        Dim ret1, ret2, ret3 As Boolean
+        Dim ret As Boolean
 
-        ret2 = True
+        ret = True
         ' VB's And does not short-circuit, so report B is still read when report A fails. The
         ' result is True only if both reads succeed.
-        ret2 = ret2 And ReadInputRptA()
-        ret2 = ret2 And ReadInputRptB()
-        ReadAllReports = ret2
+        ret = ret And ReadInputRptA()
+        ret = ret And ReadInputRptB()
+        ReadAllReports = ret
     End Function
 
     Public Function WriteAllReports() As Boolean
-        Dim ret2 As Boolean
-        ret2 = True
+        Dim ret As Boolean
+        ret = True
         ' Both reports are sent even if report C fails, because And evaluates both sides. The
         ' result is True only if both writes succeed.
-        ret2 = ret2 And WriteOutputRptC()
-        ret2 = ret2 And WriteOutputRptD()
-        WriteAllReports = ret2
+        ret = ret And WriteOutputRptC()
+        ret = ret And WriteOutputRptD()
+        WriteAllReports = ret
     End Function
 
     Public Function UnboundVarCount() As Integer
@@ -577,7 +564,7 @@ Friend Class THIDReader
 
         Try
             UnboundVarCount = NUM_OF_VARS
-            For i = 0 To ERASEREQUEST_USG
+            For i = 0 To NUM_OF_VARS - 1
                 ' Counts down from 17. A variable stops counting once it is bound, or when its
                 ' identity is neither the device identity nor 3. Zero means every variable that
                 ' applies to this device is bound, and any exception returns 17.
@@ -596,7 +583,7 @@ Friend Class THIDReader
         Dim i As Short
 
         VariableCount = NUM_OF_VARS
-        For i = 0 To ERASEREQUEST_USG
+        For i = 0 To NUM_OF_VARS - 1
             ' Counts only variables whose identity is the device identity or the shared identity
             ' 3.
             If (Variable(i).VarIdentity() <> DeviceIdentity And Variable(i).VarIdentity() <> 3) Then
@@ -633,11 +620,11 @@ Friend Class THIDReader
     Private Function DeviceIsMatched() As Boolean
         On Error GoTo ErrorHandler
 
-        ' The current interface must report vendor ID &H4D8 and product ID &HFECC; any other
+        ' The current interface must report vendor ID MY_VID and product ID MY_PID; any other
         ' device leaves BindVars returning -1. An error while querying raises error 9999 instead
         ' of returning False.
-        DeviceIsMatched = (&H4D8 = HIDagent.CurrentIntf_VID()) AndAlso _
-            (&HFECC = HIDagent.CurrentIntf_PID())
+        DeviceIsMatched = (MY_VID = HIDagent.CurrentIntf_VID()) AndAlso _
+            (MY_PID = HIDagent.CurrentIntf_PID())
 
         Exit Function
 ErrorHandler:
@@ -675,7 +662,7 @@ ErrorHandler:
         Dim i As Short
 
         BindAllVars = NUM_OF_VARS
-        For i = 0 To ERASEREQUEST_USG
+        For i = 0 To NUM_OF_VARS - 1
             lOneVar = Variable(i)
             ' Variables that are already bound count as done and are not bound again.
             If (lOneVar.IsBound()) Then

@@ -236,8 +236,6 @@ Public Class WeldaRioReaderInterface
     ''' entries stay until the next GetDeviceStatus.
     ''' </summary>
     Public Function ClearReader() As UInt32 Implements IWeldaRioReaderInterface.ClearReader
-        Dim currentBlock As Integer = 0
-
         If _connectedReaders.Count = 1 Then
             ' Index 255 lies outside the 0 to 254 range scanned for labels.
             Dim ok As Boolean = _connectedReaders.First().SendStatusRequest(False, CType(255, Byte), True, False)
@@ -417,7 +415,7 @@ Public Class WeldaRioReaderInterface
             While currentBlock < labelStatus.mNumBlocks
                 ' Progress is 1-based: block 0 is reported as 1, so for 40 blocks the last report
                 ' is 40.
-                RaiseEvent UpdateStatus(Me, New UpdateStatusEventArgs(StatusCode.success, currentBlock + 1))
+                RaiseEvent UpdateStatus(Me, New UpdateStatusEventArgs(ZenleZa.StatusCode.DownloadingLabelBlock, currentBlock + 1))
 
                 bResult = GetLabelDataBlock(labelStatus, currentBlock, labelChecksum, readerChecksum, dataArray)
                 If Not bResult Then
