@@ -319,23 +319,21 @@ Public Class ExcelExporter
             If showData = True Then
 
                 seriesCount = 1
-                Dim series As Object
-                series = chEmbeddedChart
                 ' This loop uses up the six ranges and names that CopyAryData queued, in the order
                 ' they were added. Each of q = 1, 2, 3, 6, 9 and 10 dequeues exactly once, either
                 ' to bind the next remaining chart series or to discard the entry. A column added
                 ' to the queues needs its q here, or every later series gets the wrong range.
                 For q As Integer = 1 To _stoppedHiddenDataColumn
-                    If q = 1 _
-                    Or q = 2 And label.Header.BottomAlert.IsOverAlertType IsNot Nothing _
-                    Or q = 3 And label.Header.TopAlert.IsOverAlertType IsNot Nothing _
-                    Or q = 6 And displayPQI And label.IsPQIEnabled _
-                    Or q = 9 And label.Marks.Count >= 1 And mExcelVersion > 2003 _
+                    If q = _tempColumn _
+                    Or q = _bottomAlertLimitColumn And label.Header.BottomAlert.IsOverAlertType IsNot Nothing _
+                    Or q = _topAlertLimitColumn And label.Header.TopAlert.IsOverAlertType IsNot Nothing _
+                    Or q = _pqiColumn And displayPQI And label.IsPQIEnabled _
+                    Or q = _markedEventHiddenDataColumn And label.Marks.Count >= 1 And mExcelVersion > 2003 _
                     Or q = _stoppedHiddenDataColumn And label.IsStopped And mExcelVersion > 2003 Then
 
                         ' seriesCount counts only the series that survived the deletions above. It
                         ' is the position of the next remaining series, not a template index.
-                        Dim serie As Object = series.SeriesCollection(seriesCount)
+                        Dim serie As Object = chEmbeddedChart.SeriesCollection(seriesCount)
 
                         Dim TimeDataRange As String = String.Format("='{0}'!{1}", shtParsedData.Name, mTimeSeriesRange)
                         Dim ParamDataRange As String = String.Format("='{0}'!{1}", shtParsedData.Name, mDataSeriesRange.Dequeue)
@@ -349,21 +347,21 @@ Public Class ExcelExporter
 
                         ' ColorAlertLine gets that surviving position. The template constants
                         ' would point at the wrong line once earlier series were deleted.
-                        If q = 2 And label.Header.BottomAlert.IsOverAlertType IsNot Nothing Then
+                        If q = _bottomAlertLimitColumn And label.Header.BottomAlert.IsOverAlertType IsNot Nothing Then
                             Me.ColorAlertLine(label.Header.BottomAlert, seriesCount)
                         End If
 
-                        If q = 3 And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
+                        If q = _topAlertLimitColumn And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
                             Me.ColorAlertLine(label.Header.TopAlert, seriesCount)
                         End If
 
                         seriesCount += 1
                     Else
-                        If q = 2 Or q = 3 Or q = 6 Or q = 9 Or q = _stoppedHiddenDataColumn Then
+                        If q = _bottomAlertLimitColumn Or q = _topAlertLimitColumn Or q = _pqiColumn Or q = _markedEventHiddenDataColumn Or q = _stoppedHiddenDataColumn Then
                             mDataSeriesRange.Dequeue()
                             mDataSeriesNames.Dequeue()
                         End If
-                        If q = 9 And label.Marks.Count >= 1 And mExcelVersion <= 2003 Or _
+                        If q = _markedEventHiddenDataColumn And label.Marks.Count >= 1 And mExcelVersion <= 2003 Or _
                            q = _stoppedHiddenDataColumn And label.IsStopped And mExcelVersion <= 2003 Then
                             If _MarkStopMessage = False Then
                                 Utility.TraceWarning("ExportLabel Can not graph Mark or Stop: Excel Version = " & mExcelApp.Version & " = " & mExcelVersion)
@@ -373,8 +371,6 @@ Public Class ExcelExporter
                         End If
                     End If
                 Next
-
-                series = Nothing
 
                 SetupGraphTitle(label, receiptTimeZone, displayPQI)
                 SetupAxes(label, receiptTimeZone, displayCelsius, displayPQI)
@@ -464,9 +460,7 @@ Public Class ExcelExporter
             End If
 
             For j As Integer = excursion.SoftDataStartIndex To excursion.SoftDataEndIndex
-                ' Column 5 is the top-alert timer and 4 the bottom-alert timer, matching
-                ' _topAlertTimerColumn and _bottomAlertTimerColumn.
-                AryData(j, IIf(excursion.IsTopAlertExcursion, 5, 4)) = " " & HoursMinutes(timerMinutes)
+                AryData(j, IIf(excursion.IsTopAlertExcursion, _topAlertTimerColumn, _bottomAlertTimerColumn)) = " " & HoursMinutes(timerMinutes)
                 timerMinutes += 5
                 If excursion.IsTopAlertExcursion Then
                     indexOverTime = CInt(timerMinutes)
@@ -481,28 +475,28 @@ Public Class ExcelExporter
         Dim AryColHead() As String
         Try
             Thread.CurrentThread.CurrentCulture = m_ExcelCulture
-            Dim alert2 As AlertSettings = label.Header.BottomAlert
-            Dim alert1 As AlertSettings = label.Header.TopAlert
+            Dim bottomAlert As AlertSettings = label.Header.BottomAlert
+            Dim topAlert As AlertSettings = label.Header.TopAlert
 
             'add header row
             ReDim AryColHead(11)
             AryColHead(_timeColumn) = My.Resources.TimeColumnLabel      'Put in Cell A1
-            AryColHead(1) = label.SerialNumber
+            AryColHead(_tempColumn) = label.SerialNumber
 
-            If alert2.IsOverAlertType IsNot Nothing Then
-                AryColHead(_bottomAlertLimitColumn) = String.Format(IIf(alert2.IsOverAlertType, My.Resources.UpperLimitLabel, My.Resources.LowerLimitLabel), IIf(alert2.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative))
-                AryColHead(_bottomAlertTimerColumn) = GetOrderedAlertTimerLabel(alert2, displayCelsius)
+            If bottomAlert.IsOverAlertType IsNot Nothing Then
+                AryColHead(_bottomAlertLimitColumn) = String.Format(IIf(bottomAlert.IsOverAlertType, My.Resources.UpperLimitLabel, My.Resources.LowerLimitLabel), IIf(bottomAlert.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative))
+                AryColHead(_bottomAlertTimerColumn) = GetOrderedAlertTimerLabel(bottomAlert, displayCelsius)
             Else
                 AryColHead(_bottomAlertLimitColumn) = My.Resources.LowerLimitLabel 'Put in Cell C1
-                AryColHead(_bottomAlertTimerColumn) = GetOrderedAlertTimerLabel(alert2, displayCelsius)
+                AryColHead(_bottomAlertTimerColumn) = GetOrderedAlertTimerLabel(bottomAlert, displayCelsius)
             End If
 
-            If alert1.IsOverAlertType IsNot Nothing Then
-                AryColHead(_topAlertLimitColumn) = String.Format(IIf(alert1.IsOverAlertType, My.Resources.UpperLimitLabel, My.Resources.LowerLimitLabel), IIf(alert1.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative))
-                AryColHead(_topAlertTimerColumn) = GetOrderedAlertTimerLabel(alert1, displayCelsius)
+            If topAlert.IsOverAlertType IsNot Nothing Then
+                AryColHead(_topAlertLimitColumn) = String.Format(IIf(topAlert.IsOverAlertType, My.Resources.UpperLimitLabel, My.Resources.LowerLimitLabel), IIf(topAlert.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative))
+                AryColHead(_topAlertTimerColumn) = GetOrderedAlertTimerLabel(topAlert, displayCelsius)
             Else
                 AryColHead(_topAlertLimitColumn) = My.Resources.UpperLimitLabel 'Put in Cell D1
-                AryColHead(_topAlertTimerColumn) = GetOrderedAlertTimerLabel(alert1, displayCelsius)
+                AryColHead(_topAlertTimerColumn) = GetOrderedAlertTimerLabel(topAlert, displayCelsius)
             End If
 
             AryColHead(_pqiColumn) = My.Resources.PQIRemainingString    'Put in Cell G1
@@ -544,7 +538,7 @@ Public Class ExcelExporter
             ' (G), marked-event temperature (J), stop temperature (K). ExportLabel dequeues in the
             ' same order.
             mDataSeriesRange.Enqueue(String.Format("R2C2:R{0}C2", label.SoftDataPoints.Count + 1))
-            mDataSeriesNames.Enqueue(AryColHead(1))
+            mDataSeriesNames.Enqueue(AryColHead(_tempColumn))
             mDataSeriesRange.Enqueue(String.Format("R2C3:R{0}C3", label.SoftDataPoints.Count + 1))
             mDataSeriesNames.Enqueue(AryColHead(_bottomAlertLimitColumn))
             mDataSeriesRange.Enqueue(String.Format("R2C4:R{0}C4", label.SoftDataPoints.Count + 1))
@@ -560,8 +554,8 @@ Public Class ExcelExporter
 
             ' These whole-column colors are applied after the excursion coloring, so columns C to
             ' F take the dull color even on excursion rows.
-            If alert2.IsOverAlertType IsNot Nothing Then
-                If alert2.IsOverAlertType Then
+            If bottomAlert.IsOverAlertType IsNot Nothing Then
+                If bottomAlert.IsOverAlertType Then
                     shtParsedData.Range("C:C").Font.ColorIndex = _textColorDullRed
                     shtParsedData.Range("E:E").Font.ColorIndex = _textColorDullRed
                 Else
@@ -570,8 +564,8 @@ Public Class ExcelExporter
                 End If
             End If
 
-            If alert1.IsOverAlertType IsNot Nothing Then
-                If alert1.IsOverAlertType Then
+            If topAlert.IsOverAlertType IsNot Nothing Then
+                If topAlert.IsOverAlertType Then
                     shtParsedData.Range("D:D").Font.ColorIndex = _textColorDullRed
                     shtParsedData.Range("F:F").Font.ColorIndex = _textColorDullRed
                 Else
@@ -581,10 +575,10 @@ Public Class ExcelExporter
             End If
 
             ' A disabled alert hides both its limit column and its timer column.
-            If alert2.IsOverAlertType Is Nothing Then shtParsedData.Columns("C:C").EntireColumn.Hidden = True
-            If alert1.IsOverAlertType Is Nothing Then shtParsedData.Columns("D:D").EntireColumn.Hidden = True
-            If alert2.IsOverAlertType Is Nothing Then shtParsedData.Columns("E:E").EntireColumn.Hidden = True
-            If alert1.IsOverAlertType Is Nothing Then shtParsedData.Columns("F:F").EntireColumn.Hidden = True
+            If bottomAlert.IsOverAlertType Is Nothing Then shtParsedData.Columns("C:C").EntireColumn.Hidden = True
+            If topAlert.IsOverAlertType Is Nothing Then shtParsedData.Columns("D:D").EntireColumn.Hidden = True
+            If bottomAlert.IsOverAlertType Is Nothing Then shtParsedData.Columns("E:E").EntireColumn.Hidden = True
+            If topAlert.IsOverAlertType Is Nothing Then shtParsedData.Columns("F:F").EntireColumn.Hidden = True
 
             If Not label.IsPQIEnabled Or Not displayPQI Then shtParsedData.Columns("G:G").EntireColumn.Hidden = True
             If label.Marks.Count = 0 And Not label.IsStopped Then shtParsedData.Columns("I:I").EntireColumn.Hidden = True
@@ -623,8 +617,8 @@ Public Class ExcelExporter
     Public Sub CopySummaryData(ByVal label As Label, ByVal receiptTimeZone As TimeZoneInfo, ByVal displayCelsius As Boolean)
         Dim startRow As Integer
         Dim data As New ArrayList
-        Dim alert2 As AlertSettings = label.Header.BottomAlert
-        Dim alert1 As AlertSettings = label.Header.TopAlert
+        Dim bottomAlert As AlertSettings = label.Header.BottomAlert
+        Dim topAlert As AlertSettings = label.Header.TopAlert
         Dim hasSoftData As Boolean = label.DataPoints.Count > 0
         ' Is this about a received label but is for a label that was never activated
         Dim receivedButNotActivated As Boolean = (label.ReceivingInfo.ReceivedDateTime < label.Header.ActivationDate)
@@ -732,27 +726,27 @@ Public Class ExcelExporter
         data.Add(New Object() {My.Resources.t2LabelType, ZenleZa.Utility.GetProductNumberString(label.Header.PartNumber, label.Header.CustomerNumber)})
         data.Add(New Object() {My.Resources.t2CoolDownPeriod, HoursMinutes(label.Header.WaitBeforeAlert)})
 
-        ' t2Alert2 shows alert1 (TopAlert) and t2Alert1 shows alert2 (BottomAlert). The colors
-        ' applied after AddSummaryData follow this pairing through the offsets -2 and -1.
+        ' t2Alert2 shows the top alert and t2Alert1 the bottom alert. The colors applied after
+        ' AddSummaryData follow this pairing through the offsets -2 and -1.
         data.Add(New Object() {My.Resources.t2Alert2, _
-            If(alert1.IsOverAlertType IsNot Nothing, _
-             IIf(alert1.IsOverAlertType, "Over", "Under") & " " & FormatTemperature(alert1.TemperatureLimit, displayCelsius) & " " _
-             & HoursMinutes(alert1.DelayBeforeAlert) & " " _
-             & IIf(alert1.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative) _
+            If(topAlert.IsOverAlertType IsNot Nothing, _
+             IIf(topAlert.IsOverAlertType, "Over", "Under") & " " & FormatTemperature(topAlert.TemperatureLimit, displayCelsius) & " " _
+             & HoursMinutes(topAlert.DelayBeforeAlert) & " " _
+             & IIf(topAlert.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative) _
              , "NA") _
              })
         data.Add(New Object() {My.Resources.t2Alert1, _
-            If(alert2.IsOverAlertType IsNot Nothing, _
-             IIf(alert2.IsOverAlertType, "Over", "Under") & " " & FormatTemperature(alert2.TemperatureLimit, displayCelsius) & " " _
-             & HoursMinutes(alert2.DelayBeforeAlert) & " " _
-             & IIf(alert2.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative) _
+            If(bottomAlert.IsOverAlertType IsNot Nothing, _
+             IIf(bottomAlert.IsOverAlertType, "Over", "Under") & " " & FormatTemperature(bottomAlert.TemperatureLimit, displayCelsius) & " " _
+             & HoursMinutes(bottomAlert.DelayBeforeAlert) & " " _
+             & IIf(bottomAlert.IsConsecutive, My.Resources.Consecutive, My.Resources.Cumulative) _
              , "NA") _
              })
 
         AddSummaryData(data, startRow)
 
-        If alert1.IsOverAlertType IsNot Nothing Then shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 2)).Font.ColorIndex = IIf(alert1.IsOverAlertType, 3, _textColorBlue)
-        If alert2.IsOverAlertType IsNot Nothing Then shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 1)).Font.ColorIndex = IIf(alert2.IsOverAlertType, 3, _textColorBlue)
+        If topAlert.IsOverAlertType IsNot Nothing Then shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 2)).Font.ColorIndex = IIf(topAlert.IsOverAlertType, _textColorRed, _textColorBlue)
+        If bottomAlert.IsOverAlertType IsNot Nothing Then shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 1)).Font.ColorIndex = IIf(bottomAlert.IsOverAlertType, _textColorRed, _textColorBlue)
 
         'temperature Information
         If hasSoftData And Not receivedButNotActivated Then
@@ -781,7 +775,7 @@ Public Class ExcelExporter
             Dim degreeMinutesRow(1) As Object
             timeOutsideRow(0) = My.Resources.t2TimeOutsideAlert2
             degreeMinutesRow(0) = My.Resources.t2DegreeMinutes2
-            If alert1.IsOverAlertType IsNot Nothing Then
+            If topAlert.IsOverAlertType IsNot Nothing Then
                 If label.Statistics.SoftDataCoolDownEndIndex >= 0 Then
                     timeOutsideRow(1) = Percentage(label.Statistics.TimeOutsideUpperAlert / totalTimeOfLabel) & DaysHoursMinutes(label.Statistics.TimeOutsideUpperAlert)
                     degreeMinutesRow(1) = CDec(IIf(displayCelsius, label.Statistics.AlertTopDegreeMinutes.Value, ZenleZa.Utility.DegreeMinutesCelsiusToFahrenheit(label.Statistics.AlertTopDegreeMinutes))).ToString("N1")
@@ -805,7 +799,7 @@ Public Class ExcelExporter
 
             timeOutsideRow(0) = My.Resources.t2TimeOutsideAlert1
             degreeMinutesRow(0) = My.Resources.t2DegreeMinutes1
-            If alert2.IsOverAlertType IsNot Nothing Then
+            If bottomAlert.IsOverAlertType IsNot Nothing Then
                 If label.Statistics.SoftDataCoolDownEndIndex >= 0 Then
                     timeOutsideRow(1) = Percentage(label.Statistics.TimeOutsideLowerAlert / totalTimeOfLabel) & DaysHoursMinutes(label.Statistics.TimeOutsideLowerAlert)
                     degreeMinutesRow(1) = CDec(IIf(displayCelsius, label.Statistics.AlertBottomDegreeMinutes.Value, ZenleZa.Utility.DegreeMinutesCelsiusToFahrenheit(label.Statistics.AlertBottomDegreeMinutes))).ToString("N1")
@@ -821,13 +815,13 @@ Public Class ExcelExporter
 
             AddSummaryData(data, startRow)
 
-            If alert1.IsOverAlertType IsNot Nothing Then
-                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 4)).Font.ColorIndex = IIf(alert1.IsOverAlertType, 3, _textColorBlue)
-                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 2)).Font.ColorIndex = IIf(alert1.IsOverAlertType, 3, _textColorBlue)
+            If topAlert.IsOverAlertType IsNot Nothing Then
+                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 4)).Font.ColorIndex = IIf(topAlert.IsOverAlertType, _textColorRed, _textColorBlue)
+                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 2)).Font.ColorIndex = IIf(topAlert.IsOverAlertType, _textColorRed, _textColorBlue)
             End If
-            If alert2.IsOverAlertType IsNot Nothing Then
-                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 3)).Font.ColorIndex = IIf(alert2.IsOverAlertType, 3, _textColorBlue)
-                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 1)).Font.ColorIndex = IIf(alert2.IsOverAlertType, 3, _textColorBlue)
+            If bottomAlert.IsOverAlertType IsNot Nothing Then
+                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 3)).Font.ColorIndex = IIf(bottomAlert.IsOverAlertType, _textColorRed, _textColorBlue)
+                shtSummary.Range(String.Format("A{0}:B{0}", startRow + data.Count - 1)).Font.ColorIndex = IIf(bottomAlert.IsOverAlertType, _textColorRed, _textColorBlue)
             End If
 
             startRow += 2 + data.Count
@@ -852,7 +846,7 @@ Public Class ExcelExporter
                     End If
                     shtSummary.Range(String.Format("A{0}", startRow)).Style = "PS Heading 2 Date"
                     shtSummary.Range(String.Format("B{0}", startRow)).Style = "Summary"
-                    shtSummary.Range(String.Format("A{0}:B{0}", startRow)).Font.ColorIndex = IIf(newAlert.IsOverAlertType, 3, _textColorBlue)
+                    shtSummary.Range(String.Format("A{0}:B{0}", startRow)).Font.ColorIndex = IIf(newAlert.IsOverAlertType, _textColorRed, _textColorBlue)
 
                     ' This links to column H of the parsed sheet, where ColorExcursionData wrote
                     ' the Over/Under note. The row is index + 2.
@@ -963,7 +957,6 @@ Public Class ExcelExporter
     End Sub
 
     Public Sub SetupGraphTitle(ByVal label As Label, ByVal receiptTimeZone As TimeZoneInfo, ByVal displayPQI As Boolean)
-        Dim time As Integer = 0
         Thread.CurrentThread.CurrentCulture = m_ExcelCulture
 
         Dim chartTitle As String = String.Format(My.Resources.GraphTitleLabelID, mSerialNumber)
@@ -1003,7 +996,7 @@ Public Class ExcelExporter
     End Sub
 
     Public Sub SetupAxes(ByVal label As Label, ByVal receiptTimeZone As TimeZoneInfo, ByVal displayCelsius As Boolean, ByVal displayPQI As Boolean)
-        Dim AxesHorz As Object
+        Dim secondaryValueAxis As Object
         'Make Table#1 horizontal axis title visible
         Thread.CurrentThread.CurrentCulture = m_ExcelCulture
 
@@ -1057,9 +1050,9 @@ Public Class ExcelExporter
         ' PQIPercent is a fraction (the title formats it with 0.00%), so 0 to 1 on the secondary
         ' axis spans 0% to 100%.
         If displayPQI And label.IsPQIEnabled Then
-            AxesHorz = chEmbeddedChart.Axes(2, 2) 'xlSecondary
-            AxesHorz.MaximumScale = 1
-            AxesHorz.MinimumScale = 0
+            secondaryValueAxis = chEmbeddedChart.Axes(2, 2) 'xlSecondary
+            secondaryValueAxis.MaximumScale = 1
+            secondaryValueAxis.MinimumScale = 0
         End If
 
         Thread.CurrentThread.CurrentCulture = m_AppCulture
@@ -1116,7 +1109,7 @@ Public Class ExcelExporter
         Dim xValuesRefer As String = "notSet"
         valuesRefer = "notSet"
         namesRefer = "notSet"
-        Dim series As Integer = -10101
+        Dim dataColumn As Integer = -10101
 
         Thread.CurrentThread.CurrentCulture = m_ExcelCulture
 
@@ -1151,10 +1144,10 @@ Public Class ExcelExporter
                 Dim i As Integer = 0
                 For q As Integer = 0 To _stoppedHiddenDataColumn
 
-                    series = q
-                    If q = 0 Or q = 1 Or _
-                       q = 2 And label.Header.BottomAlert.IsOverAlertType IsNot Nothing Or _
-                       q = 3 And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
+                    dataColumn = q
+                    If q = _timeColumn Or q = _tempColumn Or _
+                       q = _bottomAlertLimitColumn And label.Header.BottomAlert.IsOverAlertType IsNot Nothing Or _
+                       q = _topAlertLimitColumn And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
 
                         dynamicRangeReference = "=OFFSET('" & shtParsedData.Name & "'!$A$1:$A$" & line & ", 1, " & q & ", " _
                             & dataRows & ", 1)"
@@ -1180,10 +1173,10 @@ Public Class ExcelExporter
             With chEmbeddedChart
                 Dim i As Integer = 1
                 For q As Integer = 1 To _stoppedHiddenDataColumn
-                    series = q
-                    If q = 1 _
-                    Or q = 2 And label.Header.BottomAlert.IsOverAlertType IsNot Nothing _
-                    Or q = 3 And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
+                    dataColumn = q
+                    If q = _tempColumn _
+                    Or q = _bottomAlertLimitColumn And label.Header.BottomAlert.IsOverAlertType IsNot Nothing _
+                    Or q = _topAlertLimitColumn And label.Header.TopAlert.IsOverAlertType IsNot Nothing Then
                         With .SeriesCollection(i)
 
                             xValuesRefer = String.Format("='{0}'!DynamicRange0", shtChart.Name)
@@ -1193,8 +1186,8 @@ Public Class ExcelExporter
                             xValuesRefer = "NotSet" : valuesRefer = "NotSet"
                             i = i + 1
                         End With
-                    ElseIf q = 6 And displayPQI And label.IsPQIEnabled Or _
-                           q = 9 And label.Marks.Count >= 1 And mExcelVersion > 2003 Or _
+                    ElseIf q = _pqiColumn And displayPQI And label.IsPQIEnabled Or _
+                           q = _markedEventHiddenDataColumn And label.Marks.Count >= 1 And mExcelVersion > 2003 Or _
                            q = _stoppedHiddenDataColumn And label.IsStopped And mExcelVersion > 2003 Then
                         ' The series is deleted at position i without advancing i, because the
                         ' series after it shift down into that position.
@@ -1208,7 +1201,7 @@ Public Class ExcelExporter
             If _zoomMessage = False Then
                 Utility.TraceException("AddZoomTool exception: " & _
                     "Culture=" & System.Threading.Thread.CurrentThread.CurrentCulture.ToString & _
-                    " DataCol = " & series & _
+                    " DataCol = " & dataColumn & _
                     " DynamicRangeReference=<" & dynamicRangeRefers & _
                     "> XValues=<" & xValuesRefer & _
                     "> Values=<" & valuesRefer & _
