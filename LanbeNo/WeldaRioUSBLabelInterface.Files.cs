@@ -17,7 +17,7 @@ namespace LanbeNo {
             RawLabel tempRawLabel = new RawLabel();
             _isFirstBlockRead = true;
             for (int block = 0; block < memory.Length / RawLabel.RAWBLOCKSIZE; block++) {
-                raise_UpdateStatus(this, new UpdateStatusEventArgs(StatusCode.DownloadingLabelBlock, block + 1));
+                RaiseUpdateStatus(this, new UpdateStatusEventArgs(StatusCode.DownloadingLabelBlock, block + 1));
                 int offset = block * RawLabel.RAWBLOCKSIZE;
                 byte[] data = new byte[RawLabel.BLOCKSIZE];
                 Array.Copy(memory, offset, data, 0, data.Length);

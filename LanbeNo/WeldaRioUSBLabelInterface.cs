@@ -1,17 +1,7 @@
-#region
-
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.IO.Compression;
-using System.Runtime.CompilerServices;
-using System.Security;
-using System.Security.Cryptography;
-using System.Security.Permissions;
-using System.Windows.Forms;
 using ZenleZa;
-
-#endregion
 
 namespace LanbeNo {
     public partial class WeldaRioUSBLabelInterface : IWeldaRioDeviceInterface {
@@ -28,40 +18,37 @@ namespace LanbeNo {
 
         public virtual event EventHandler<DeviceConnectionEventArgs> DeviceConnected;
 
-        protected virtual void raise_DeviceConnected(object value0, DeviceConnectionEventArgs value1) {
-            EventHandler<DeviceConnectionEventArgs> eventhandler1;
-            eventhandler1 = this.DeviceConnected;
-            if ((null != eventhandler1)) {
-                eventhandler1(value0, value1);
+        protected virtual void RaiseDeviceConnected(object sender, DeviceConnectionEventArgs e) {
+            EventHandler<DeviceConnectionEventArgs> handler = DeviceConnected;
+            if (handler != null) {
+                handler(sender, e);
             }
         }
 
         public virtual event EventHandler<DeviceConnectionEventArgs> DeviceDisconnected;
 
-        protected virtual void raise_DeviceDisconnected(object value0, DeviceConnectionEventArgs value1) {
-            EventHandler<DeviceConnectionEventArgs> eventhandler1;
-            eventhandler1 = this.DeviceDisconnected;
-            if ((null != eventhandler1)) {
-                eventhandler1(value0, value1);
+        protected virtual void RaiseDeviceDisconnected(object sender, DeviceConnectionEventArgs e) {
+            EventHandler<DeviceConnectionEventArgs> handler = DeviceDisconnected;
+            if (handler != null) {
+                handler(sender, e);
             }
         }
 
         public virtual event EventHandler<UpdateStatusEventArgs> UpdateStatus;
 
-        protected virtual void raise_UpdateStatus(object value0, UpdateStatusEventArgs value1) {
-            EventHandler<UpdateStatusEventArgs> eventhandler1;
-            eventhandler1 = this.UpdateStatus;
-            if ((null != eventhandler1)) {
-                eventhandler1(value0, value1);
+        protected virtual void RaiseUpdateStatus(object sender, UpdateStatusEventArgs e) {
+            EventHandler<UpdateStatusEventArgs> handler = UpdateStatus;
+            if (handler != null) {
+                handler(sender, e);
             }
         }
 
         public void OnDeviceConnected() {
-            raise_DeviceConnected(this, new DeviceConnectionEventArgs(DeviceType.Label));
+            RaiseDeviceConnected(this, new DeviceConnectionEventArgs(DeviceType.Label));
         }
 
         public void OnDeviceDisconnected() {
-            raise_DeviceDisconnected(this, new DeviceConnectionEventArgs(DeviceType.Label));
+            RaiseDeviceDisconnected(this, new DeviceConnectionEventArgs(DeviceType.Label));
         }
 
         public virtual uint GetDeviceStatus(List<ConnectedDeviceInfo> deviceInfoList) {
@@ -80,7 +67,7 @@ namespace LanbeNo {
                         info.DeviceType = DeviceType.Label;
                         info.DeviceVersion = firmwareVersion;
                         info.LabelInformation = new[] {
-                            new LabelInformation(Path.GetFileNameWithoutExtension(psiFile.Name), null, (int)(psiFile.Length/64L))
+                            new LabelInformation(Path.GetFileNameWithoutExtension(psiFile.Name), null, (int)(psiFile.Length / RawLabel.RAWBLOCKSIZE))
                         };
                         deviceInfoList.Add(info);
 
