@@ -8,9 +8,9 @@ namespace CalnoTor
 {
     public partial class WeldaRioDeviceInterface : IDisposable
     {
-        private const uint NO_ERROR = 0u;
-        private const uint COMM_ERROR = 0x02000000u;
-        private const uint ALL_ERROR_MASK = 0x0F000000u;
+        private const uint NO_ERROR = PDIError.SUCCESS;
+        private const uint COMM_ERROR = PDIError.DEVICENOTCONNECTED;
+        private const uint ALL_ERROR_MASK = PDIError.FATALERRORMASK;
 
         private static readonly WeldaRioDeviceInterface _instance = new WeldaRioDeviceInterface();
 
@@ -87,8 +87,7 @@ namespace CalnoTor
 
         public uint GetLabelXML(LabelInformation labelInfo, out string xml)
         {
-            DateTime kindSpecifiedDateTimeValue = DateTime.SpecifyKind(DateTime.MinValue, DateTimeKind.Utc);
-            return GetLabelXML(labelInfo, kindSpecifiedDateTimeValue, out xml);
+            return GetLabelXML(labelInfo, DateTime.SpecifyKind(DateTime.MinValue, DateTimeKind.Utc), out xml);
         }
 
         public uint GetLabelXML(LabelInformation labelInfo, DateTime receiptDate, out string xml)
