@@ -185,13 +185,13 @@ Public Class RawLabel
             Next
             _sizeOfHeader = BitConverter.ToInt16(headerSize, 0)
             ' Accepted sizes are 128, 192 and so on up to 512: two to eight whole blocks.
-            If _sizeOfHeader < 128 OrElse _sizeOfHeader > 512 OrElse _sizeOfHeader Mod 64 <> 0 Then
+            If _sizeOfHeader < 128 OrElse _sizeOfHeader > 512 OrElse _sizeOfHeader Mod RAWBLOCKSIZE <> 0 Then
                 Return PDIError.SIZEOFHEADERINVALID
             Else
                 ' Length = header bytes minus two checksum bytes per block minus the two bytes
-                ' block 0 skips; 2 * size \ 64 binds as (2 * size) \ 64. Example: 128 gives 128 -
-                ' 4 - 2 = 122 = 60 + 62, exactly what the copy loop fills.
-                ReDim _rawHeader(_sizeOfHeader - 2 - 2 * _sizeOfHeader \ 64 - 1)
+                ' block 0 skips; 2 * size \ RAWBLOCKSIZE binds as (2 * size) \ RAWBLOCKSIZE.
+                ' Example: 128 gives 128 - 4 - 2 = 122 = 60 + 62, exactly what the copy loop fills.
+                ReDim _rawHeader(_sizeOfHeader - 2 - 2 * _sizeOfHeader \ RAWBLOCKSIZE - 1)
             End If
 
             If dataBlocks.Count * RAWBLOCKSIZE < _sizeOfHeader Then
